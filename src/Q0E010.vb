@@ -438,7 +438,7 @@ Public Class Q0E010
 #Region "LoadQcBatchDetail - Ok"
     ' Load Panel7 Detail by QcCharDtl
     Private Sub LoadQcCharDetail()
-        Dim liPcsNo As String
+        Dim liPcsNo As Integer
         Try
             MyForm.Freeze(True)
             liPcsNo = 0

@@ -1,0 +1,28 @@
+-- The add-on's tables, created where the company database lacks them.
+create table if not exists [@Q0010] (Code text primary key, Name text);
+create table if not exists [@Q0020] (Code text primary key, Name text);
+create table if not exists [@Q0030] (Code text primary key, Name text);
+create table if not exists [@Q0040] (Code text primary key, Name text, U_Sampling text, U_SamplPlan text, U_SamplName text, U_SamplType text, U_SamplRate text, U_Dstructive text, U_QcRsltGp text);
+create table if not exists [@Q0041] (Code text, LineId integer, U_CharCode text, U_CharName text, U_Judge text, U_RangeType text, U_LowLimit text, U_UpLimit text, U_QcRsltGp text, U_FixedValue text, U_UndValue text, U_Standard text, U_CheckMode text, U_CheckFreq text, U_CheckFQty text, U_ReCheckFr text);
+create table if not exists [@Q0050] (Code text primary key, Name text);
+create table if not exists [@Q0060] (Code text primary key, Name text, U_ItemType text, U_Sampling text, U_SamplPlan text, U_SamplName text, U_SamplType text, U_SamplRate text, U_Dstructive text, U_JudgeStd text, U_QcRsltGp text, U_RangeType text, U_LowLimit text, U_UpLimit text, U_FixedValue text, U_UndValue text, U_Standard text, U_CheckMode text, U_CheckFreq text, U_CheckFQty text, U_ReCheckFr text);
+create table if not exists [@Q0070] (Code text primary key, Name text, U_SamplType text, U_SamplRate text, U_Dstructive text, U_CusSql text);
+create table if not exists [@Q0080] (Code text primary key, Name text, U_Code text, U_Version text, U_AtchEntry text, U_QcRsltGp text);
+create table if not exists [@Q0081] (Code text, LineId integer, U_PcsNo text, U_PcsCode text, U_PcsDesp text, U_Sampling text, U_ChkAll text, U_WorkCenter text, U_IssueTask text);
+create table if not exists [@Q0082] (Code text, LineId integer, U_PcsNo text, U_CharCode text, U_CharName text, U_Judge text, U_JudgeStd text, U_Sampling text, U_QcRsltGp text, U_RangeType text, U_LowLimit text, U_UpLimit text, U_FixedValue text, U_UndValue text, U_Standard text, U_CheckMode text, U_CheckFreq text, U_CheckFQty text, U_ReCheckFr text);
+create table if not exists [@Q0083] (Code text, LineId integer, U_Level text, U_PcsNo text, U_PcsCode text, U_PcsDesp text, U_CharCode text, U_CharName text, U_SamplPlan text, U_SamplName text, U_SamplType text, U_SamplRate text, U_Dstructive text);
+create table if not exists [@Q0090] (Code text primary key, Name text);
+create table if not exists [@Q0150] (Code text primary key, Name text);
+create table if not exists [@Q0180] (Code text primary key, Name text);
+create table if not exists [@Q0181] (Code text, LineId integer, Object text, LogInst text, U_QcType text, U_QcPlan text, U_QcName text, U_QcVer text, U_QcCode text);
+create table if not exists [@Q0182] (Code text, LineId integer, U_ItemVer text, U_QcType text, U_QcPlan text, U_QcName text, U_QcVer text, U_QcCode text);
+create table if not exists [@Q0183] (Code text, LineId integer, U_QcType text, U_Period text, U_Unit text, U_QcPlan text, U_QcName text, U_QcVer text, U_QcCode text, U_LastDate text);
+create table if not exists [@Q0190] (Code text primary key default 'Q0', Name text, U_ManQcType text);
+create table if not exists [@Q0191] (Code text, LineId integer, U_Code text, U_Name text);
+create table if not exists [@Q0192] (Code text, LineId integer, U_ObjType text);
+create table if not exists [@Q0193] (Code text, LineId integer, U_EmpID text, U_EmpName text, U_BsLine text);
+create table if not exists [@B1250] (DocEntry integer primary key);
+create table if not exists [@M0241] (Code text, U_ItemVer text, U_ItemVerN text);
+create table if not exists [@M0090] (Code text primary key, Name text, U_Q0_QcPlan text, U_Q0_QcName text, U_Q0_QcVer text, U_Q0_QcCode text);
+create table if not exists [@M0091] (Code text, LineId integer, U_PcsNo text, U_Q0_PcsCode text, U_Q0_PcsDesp text, U_Q0_PcsNo text, U_Q0_WC text, U_Q0_IsueTsk text);
+create table if not exists [@M009EQ001] (Code text, LineId integer, U_PcsNo text, U_CharCode text, U_CharName text, U_Judge text, U_LowLimit text, U_UpLimit text);

@@ -1,0 +1,42 @@
+Imports System.IO
+Imports System.Runtime.CompilerServices
+Imports boUIExt
+Imports Microsoft.Data.Sqlite
+
+''' <summary>A new company database with the add-on started, as the host starts it, and reads of its tables.</summary>
+Public Module Client
+    Private DbPath As String
+
+    Public Function Start() As Application
+        DbPath = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".db")
+        Dim app = Application.Connect(DbPath)
+        Q0010.AddOn.Start(app)
+        Return app
+    End Function
+
+    <Extension>
+    Public Function Open(app As Application, formType As String, ParamArray params As String()) As Form
+        Dim cp As FormCreationParams = app.CreateObject(BoCreatableObjectType.cot_FormCreationParams)
+        cp.FormType = formType
+        For i = 0 To params.Length - 1 Step 2
+            cp.Params.Add(params(i), params(i + 1))
+        Next
+        Return app.Forms.AddEx(cp)
+    End Function
+
+    ''' <summary>The query's rows, their columns joined by ":" and the rows by ",".</summary>
+    Public Function Rows(sql As String) As String
+        Using db As New SqliteConnection("Data Source=" & DbPath)
+            db.Open()
+            Dim cmd = db.CreateCommand()
+            cmd.CommandText = sql
+            Dim result As New List(Of String)
+            Using r = cmd.ExecuteReader()
+                While r.Read()
+                    result.Add(String.Join(":", Enumerable.Range(0, r.FieldCount).Select(Function(i) Convert.ToString(r.GetValue(i)))))
+                End While
+            End Using
+            Return String.Join(",", result)
+        End Using
+    End Function
+End Module
