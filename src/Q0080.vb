@@ -623,7 +623,7 @@ Public Class Q0080
                             ' Single quotes are doubled so that codes and descriptions stay inside
                             ' their SQL string literals.
                             lsSql = lsSql & "union all" & vbCrLf &
-                                    "select " & Convert.ToString(liLine) & ",'" & Replace(lsPcsCode, "'", "''") & "','" & Replace(lsPcsDesp, "'", "''") & "'," & Convert.ToString(liPcsNo)
+                                    "select " & Convert.ToString(liLine) & ",'" & Replace(lsPcsCode, "'", "''") & "','" & Replace(lsPcsDesp, "'", "''") & "'," & Convert.ToString(liPcsNo) & vbCrLf
                             liLine += 1
                         End If
                     Next
@@ -780,8 +780,13 @@ Public Class Q0080
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The limits of the row are editable only where Judge is "Y", as SetMtx_Q10Status does in Q0E010.
+    ''' </summary>
     Private Sub SetCellEditableMtx_20(liRow As Integer)
-
+        Dim lbJudge As Boolean = Me.ioMtx_20.GetValue("Judge", liRow) = "Y"
+        Me.ioMtx_20.CommonSetting.SetCellEditable(liRow, Me.ioMtx_20.Columns.Item("LowLimit").Index, lbJudge)
+        Me.ioMtx_20.CommonSetting.SetCellEditable(liRow, Me.ioMtx_20.Columns.Item("UpLimit").Index, lbJudge)
     End Sub
 
     ''' <summary>

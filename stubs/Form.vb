@@ -137,7 +137,7 @@ Namespace boUIExt
             Next
             For Each d In view.<dt>
                 Dim dt As New DataTable(app)
-                dt.Columns.AddRange(d.@cols.Split(","c))
+                dt.Columns.AddRange(If(d.@cols, "").Split(","c, StringSplitOptions.RemoveEmptyEntries))
                 DataSources.DataTables(d.@uid) = dt
             Next
             For Each c In view.<cfl>

@@ -24,6 +24,12 @@ Public Module Client
         Return app.Forms.AddEx(cp)
     End Function
 
+    ''' <summary>The form's records of a table whose first field is filled, fields joined by ":" and records by ",".</summary>
+    Public Function Recs(f As Form, table As String, ParamArray fields As String()) As String
+        Dim ds = f.DataSources.DBDataSources(table)
+        Return String.Join(",", Enumerable.Range(0, ds.Size).Where(Function(i) ds.GetValue(fields(0), i) <> "").Select(Function(i) String.Join(":", fields.Select(Function(c) ds.GetValue(c, i)))))
+    End Function
+
     ''' <summary>The query's rows, their columns joined by ":" and the rows by ",".</summary>
     Public Function Rows(sql As String) As String
         Using db As New SqliteConnection("Data Source=" & DbPath)
