@@ -99,6 +99,7 @@ Public NotInheritable Class Q0180
             Dim lsItemCode As String = iodbds_Q0180.GetValue("Code", 0)
             LoadMtx10(lsItemCode)
             LoadMtx20(lsItemCode)
+            LoadMtx30QcType()
         End If
     End Sub
     Private Sub ioEdit_ItemCode_On_ChooseFromList(FormUID As String, pVal As boUIExt.ChooseFromListEvent, ByRef BubbleEvent As Boolean) Handles ioEdit_ItemCode.On_ChooseFromList
