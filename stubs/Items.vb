@@ -49,14 +49,14 @@ Namespace boUIExt
         ''' <summary>The item's value: its bound field at the source's offset, its data table cell, or its own.</summary>
         Public Property Value As String
             Get
-                If Table <> "" Then Return Form.DataSources.DBDataSources(Table).GetValue(Field)
-                If DtName <> "" Then Return Form.DataSources.DataTables(DtName).GetValue(DtColumn)
+                If Field <> "" Then Return Form.DataSources.DBDataSources(Table).GetValue(Field)
+                If DtColumn <> "" Then Return Form.DataSources.DataTables(DtName).GetValue(DtColumn)
                 Return OwnValue
             End Get
             Set(v As String)
-                If Table <> "" Then
+                If Field <> "" Then
                     Form.DataSources.DBDataSources(Table).SetValue(Field, v)
-                ElseIf DtName <> "" Then
+                ElseIf DtColumn <> "" Then
                     Form.DataSources.DataTables(DtName).SetValue(DtColumn, v)
                 Else
                     OwnValue = v
