@@ -5,31 +5,62 @@ Imports System.Text.RegularExpressions
 
 Namespace boUIExt
 
-    ''' <summary>Records of a DB data source or rows of a data table, as a matrix binds to them.</summary>
-    Friend Interface IRecords
-        ReadOnly Property Count As Integer
-        Property Pos As Integer
-        Function Cell(field As String, row As Integer) As String
-        Sub SetCell(field As String, row As Integer, value As String)
-        Sub AddBlank(index As Integer)
-        Sub RemoveAt(index As Integer)
-    End Interface
+    ''' <summary>The records of a DB data source or the rows of a data table, as a matrix binds to them.</summary>
+    Public MustInherit Class RecordSet
+        Friend ReadOnly Names As New List(Of String)
+        Friend ReadOnly Records As New List(Of Dictionary(Of String, String))
+        Friend MustOverride Property Pos As Integer
+
+        Friend ReadOnly Property Count As Integer
+            Get
+                Return Records.Count
+            End Get
+        End Property
+
+        ''' <summary>The value in that record (at Pos where row is -1), "" past the last one.</summary>
+        Friend Function Cell(name As String, row As Integer) As String
+            If row < 0 Then row = Pos
+            Dim v As String = Nothing
+            If row < Records.Count Then Records(row).TryGetValue(name, v)
+            Return If(v, "")
+        End Function
+
+        Friend Sub SetCell(name As String, row As Integer, value As String)
+            If Not Names.Contains(name) Then Throw New ArgumentException("No field " & name)
+            Records(If(row < 0, Pos, row))(name) = If(value, "")
+        End Sub
+
+        Friend Overridable Sub AddBlank(index As Integer)
+            Records.Insert(index, New Dictionary(Of String, String))
+        End Sub
+
+        Friend Sub RemoveAt(index As Integer)
+            Records.RemoveAt(index)
+        End Sub
+    End Class
 
     Public Class DBDataSource
-        Implements IRecords
+        Inherits RecordSet
         Friend ReadOnly TableName As String
-        Friend ReadOnly Fields As New List(Of String)
         Friend ReadOnly Defaults As New Dictionary(Of String, String)
-        Friend ReadOnly Records As New List(Of Dictionary(Of String, String))
         Public Property Offset As Integer
 
         Friend Sub New(app As Application, table As String)
             TableName = table
             For Each r In app.Query("select name, dflt_value from pragma_table_info(@p0)", table).Rows
-                Fields.Add(r(0))
-                Defaults(r(0)) = If(r(1) = "", "", r(1).Trim("'"c))
+                Names.Add(r(0))
+                Defaults(r(0)) = r(1).Trim("'"c)
             Next
         End Sub
+
+        Friend Overrides Property Pos As Integer
+            Get
+                Return Offset
+            End Get
+            Set(v As Integer)
+                Offset = v
+            End Set
+        End Property
 
         Public ReadOnly Property Size As Integer
             Get
@@ -38,29 +69,29 @@ Namespace boUIExt
         End Property
 
         Public Function GetValue(field As String, Optional row As Integer = -1) As String
-            If row < 0 Then row = Offset
-            If row >= Records.Count Then Return ""
-            Dim v As String = Nothing
-            Records(row).TryGetValue(field, v)
-            Return If(v, "")
+            Return Cell(field, row)
         End Function
 
         Public Sub SetValue(field As String, row As Integer, value As String)
-            If Not Fields.Contains(field) Then Throw New ArgumentException("No field " & field & " in " & TableName)
-            Records(row)(field) = If(value, "")
+            SetCell(field, row, value)
         End Sub
 
         Public Sub SetValue(field As String, value As String)
-            SetValue(field, Offset, value)
+            SetCell(field, -1, value)
         End Sub
 
+        ''' <summary>A blank record with the columns' defaults.</summary>
         Public Sub InsertRecord(index As Integer, Optional moveOffset As Boolean = True)
-            Records.Insert(index, New Dictionary(Of String, String)(Defaults))
+            AddBlank(index)
             If moveOffset Then Offset = index
         End Sub
 
+        Friend Overrides Sub AddBlank(index As Integer)
+            Records.Insert(index, New Dictionary(Of String, String)(Defaults))
+        End Sub
+
         Public Sub RemoveRecord(index As Integer)
-            Records.RemoveAt(index)
+            RemoveAt(index)
         End Sub
 
         Public Sub Clear()
@@ -68,8 +99,23 @@ Namespace boUIExt
             Offset = 0
         End Sub
 
+        ''' <summary>DataTable.Select over the records: a column whose values are all numbers (or empty) is numeric, and strings in double quotes become literals.</summary>
         Public Function SelectRecords(filter As String) As Integer()
-            Return ApplyFilter(Fields, Records.Count, Function(f, i) GetValue(f, i), filter)
+            Dim t As New System.Data.DataTable()
+            Dim d As Decimal
+            For Each c In Names
+                Dim numeric = Enumerable.Range(0, Count).All(Function(i) Cell(c, i) = "" OrElse Decimal.TryParse(Cell(c, i), NumberStyles.Number, CultureInfo.InvariantCulture, d))
+                t.Columns.Add(c, If(numeric, GetType(Decimal), GetType(String)))
+            Next
+            For i = 0 To Count - 1
+                Dim r = t.NewRow()
+                For Each c In Names
+                    If Cell(c, i) <> "" Then r(c) = If(t.Columns(c).DataType Is GetType(Decimal), CObj(Decimal.Parse(Cell(c, i), NumberStyles.Number, CultureInfo.InvariantCulture)), Cell(c, i))
+                Next
+                t.Rows.Add(r)
+            Next
+            filter = Regex.Replace(filter, """([^""]*)""", Function(m) "'" & m.Groups(1).Value.Replace("'", "''") & "'")
+            Return t.Select(filter).Select(Function(r) t.Rows.IndexOf(r)).ToArray()
         End Function
 
         Public Function SelectRecord(filter As String) As Integer
@@ -82,59 +128,12 @@ Namespace boUIExt
                 Records.RemoveAt(i)
             Next
         End Sub
-
-        ''' <summary>DataTable.Select over the records: a column whose values are all numbers (or empty) is numeric, and strings in double quotes become literals.</summary>
-        Friend Shared Function ApplyFilter(cols As List(Of String), count As Integer, cell As Func(Of String, Integer, String), expr As String) As Integer()
-            Dim t As New System.Data.DataTable()
-            Dim d As Decimal
-            For Each c In cols
-                Dim numeric = Enumerable.Range(0, count).All(Function(i) cell(c, i) = "" OrElse Decimal.TryParse(cell(c, i), NumberStyles.Number, CultureInfo.InvariantCulture, d))
-                t.Columns.Add(c, If(numeric, GetType(Decimal), GetType(String)))
-            Next
-            For i = 0 To count - 1
-                Dim r = t.NewRow()
-                For Each c In cols
-                    If cell(c, i) <> "" Then r(c) = If(t.Columns(c).DataType Is GetType(Decimal), CObj(Decimal.Parse(cell(c, i), NumberStyles.Number, CultureInfo.InvariantCulture)), cell(c, i))
-                Next
-                t.Rows.Add(r)
-            Next
-            expr = Regex.Replace(expr, """([^""]*)""", Function(m) "'" & m.Groups(1).Value.Replace("'", "''") & "'")
-            Return t.Select(expr).Select(Function(r) t.Rows.IndexOf(r)).ToArray()
-        End Function
-
-        Private ReadOnly Property Count As Integer Implements IRecords.Count
-            Get
-                Return Records.Count
-            End Get
-        End Property
-        Private Property Pos As Integer Implements IRecords.Pos
-            Get
-                Return Offset
-            End Get
-            Set(v As Integer)
-                Offset = v
-            End Set
-        End Property
-        Private Function Cell(field As String, row As Integer) As String Implements IRecords.Cell
-            Return GetValue(field, row)
-        End Function
-        Private Sub SetCell(field As String, row As Integer, value As String) Implements IRecords.SetCell
-            SetValue(field, row, value)
-        End Sub
-        Private Sub AddBlank(index As Integer) Implements IRecords.AddBlank
-            InsertRecord(index, False)
-        End Sub
-        Private Sub RemoveAt(index As Integer) Implements IRecords.RemoveAt
-            RemoveRecord(index)
-        End Sub
     End Class
 
     ''' <summary>A UI data table: string cells; ExecuteQuery takes the columns and rows of a query on the company database.</summary>
     Public Class DataTable
-        Implements IRecords
+        Inherits RecordSet
         Friend ReadOnly App As Application
-        Friend ReadOnly Columns As New List(Of String)
-        Friend ReadOnly Data As New List(Of Dictionary(Of String, String))
         Public ReadOnly Property Rows As DataRows
 
         Friend Sub New(app As Application)
@@ -142,54 +141,7 @@ Namespace boUIExt
             Rows = New DataRows(Me)
         End Sub
 
-        Public Function GetValue(column As String, Optional row As Integer = -1) As String
-            If row < 0 Then row = Rows.Offset
-            If row >= Data.Count Then Return ""
-            Dim v As String = Nothing
-            Data(row).TryGetValue(column, v)
-            Return If(v, "")
-        End Function
-
-        Public Sub SetValue(column As String, row As Integer, value As String)
-            If Not Columns.Contains(column) Then Throw New ArgumentException("No column " & column)
-            Data(row)(column) = If(value, "")
-        End Sub
-
-        Public Sub SetValue(column As String, value As String)
-            SetValue(column, Rows.Offset, value)
-        End Sub
-
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return Data.Count = 0
-            End Get
-        End Property
-
-        Public Sub Clear()
-            Data.Clear()
-            Rows.Offset = 0
-        End Sub
-
-        Public Sub ExecuteQuery(sql As String)
-            Dim result = App.Query(Regex.Replace(sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase))
-            Columns.Clear()
-            Columns.AddRange(result.Columns)
-            Clear()
-            For Each r In result.Rows
-                Dim rec As New Dictionary(Of String, String)
-                For c = 0 To r.Length - 1
-                    rec(Columns(c)) = r(c)
-                Next
-                Data.Add(rec)
-            Next
-        End Sub
-
-        Private ReadOnly Property Count As Integer Implements IRecords.Count
-            Get
-                Return Data.Count
-            End Get
-        End Property
-        Private Property Pos As Integer Implements IRecords.Pos
+        Friend Overrides Property Pos As Integer
             Get
                 Return Rows.Offset
             End Get
@@ -197,17 +149,38 @@ Namespace boUIExt
                 Rows.Offset = v
             End Set
         End Property
-        Private Function Cell(field As String, row As Integer) As String Implements IRecords.Cell
-            Return GetValue(field, row)
+
+        Public Function GetValue(column As String, Optional row As Integer = -1) As String
+            Return Cell(column, row)
         End Function
-        Private Sub SetCell(field As String, row As Integer, value As String) Implements IRecords.SetCell
-            SetValue(field, row, value)
+
+        Public Sub SetValue(column As String, row As Integer, value As String)
+            SetCell(column, row, value)
         End Sub
-        Private Sub AddBlank(index As Integer) Implements IRecords.AddBlank
-            Data.Insert(index, New Dictionary(Of String, String))
+
+        Public Sub SetValue(column As String, value As String)
+            SetCell(column, -1, value)
         End Sub
-        Private Sub RemoveAt(index As Integer) Implements IRecords.RemoveAt
-            Data.RemoveAt(index)
+
+        Public ReadOnly Property IsEmpty As Boolean
+            Get
+                Return Records.Count = 0
+            End Get
+        End Property
+
+        Public Sub Clear()
+            Records.Clear()
+            Rows.Offset = 0
+        End Sub
+
+        Public Sub ExecuteQuery(sql As String)
+            Dim result = App.Query(Regex.Replace(sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase))
+            Names.Clear()
+            Names.AddRange(result.Columns)
+            Clear()
+            For Each r In result.Rows
+                Records.Add(Names.Select(Function(c, i) (c, r(i))).ToDictionary(Function(p) p.c, Function(p) p.Item2))
+            Next
         End Sub
     End Class
 
@@ -221,15 +194,15 @@ Namespace boUIExt
 
         Public ReadOnly Property Count As Integer
             Get
-                Return Table.Data.Count
+                Return Table.Count
             End Get
         End Property
 
         Public Sub Add(Optional count As Integer = 1, Optional moveOffset As Boolean = True)
             For i = 1 To count
-                Table.Data.Add(New Dictionary(Of String, String))
+                Table.Records.Add(New Dictionary(Of String, String))
             Next
-            If moveOffset Then Offset = Table.Data.Count - 1
+            If moveOffset Then Offset = Table.Count - 1
         End Sub
 
         Public Sub Clear()
@@ -243,7 +216,7 @@ Namespace boCore
     Public NotInheritable Class Methods
         ''' <summary>The largest integer in the column, 0 where none parses.</summary>
         Public Shared Function GetMaxId(source As Object, column As String) As Integer
-            Dim records As boUIExt.IRecords = source
+            Dim records As boUIExt.RecordSet = source
             Dim max = 0, v = 0
             For i = 0 To records.Count - 1
                 If Integer.TryParse(records.Cell(column, i), v) AndAlso v > max Then max = v

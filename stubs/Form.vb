@@ -137,7 +137,7 @@ Namespace boUIExt
             Next
             For Each d In view.<dt>
                 Dim dt As New DataTable(app)
-                dt.Columns.AddRange(If(d.@cols, "").Split(","c, StringSplitOptions.RemoveEmptyEntries))
+                dt.Names.AddRange(If(d.@cols, "").Split(","c, StringSplitOptions.RemoveEmptyEntries))
                 DataSources.DataTables(d.@uid) = dt
             Next
             For Each c In view.<cfl>
@@ -276,7 +276,7 @@ Namespace boUIExt
         Private Function Save() As Boolean
             Dim head = DataSources.DBDataSources(HeaderTable)
             If CurrentMode = BoFormMode.fm_FIND_MODE Then
-                Dim filled = head.Fields.Where(Function(f) head.GetValue(f, 0) <> "").ToList()
+                Dim filled = head.Names.Where(Function(f) head.GetValue(f, 0) <> "").ToList()
                 Dim found = App.Query("select [" & KeyColumn & "] from [" & HeaderTable & "] where 1 = 1" & String.Concat(filled.Select(Function(f, i) " and [" & f & "] = @p" & i)) & " limit 1",
                                       filled.Select(Function(f) CObj(head.GetValue(f, 0))).ToArray())
                 If found.Rows.Count = 0 Then
@@ -306,14 +306,16 @@ Namespace boUIExt
                         Dim shown = Matrices.FirstOrDefault(Function(m) m.Source Is lines AndAlso m.AutoAddColumn IsNot Nothing)
                         Dim trigger = If(shown Is Nothing, Nothing, shown.Columns(shown.AutoAddColumn).Field)
                         Dim nextId = boCore.Methods.GetMaxId(lines, "LineId") + 1
-                        For Each r In lines.Records
-                            If If(trigger Is Nothing, lines.Fields.Where(Function(f) f.StartsWith("U_")).All(Function(f) lines.GetValue(f, lines.Records.IndexOf(r)) = ""), lines.GetValue(trigger, lines.Records.IndexOf(r)) = "") Then Continue For
-                            r("Code") = key
-                            If lines.GetValue("LineId", lines.Records.IndexOf(r)) = "" Then
-                                r("LineId") = nextId.ToString()
+                        For i = 0 To lines.Size - 1
+                            Dim row = i
+                            Dim filled = If(trigger Is Nothing, lines.Names.Any(Function(f) f.StartsWith("U_") AndAlso lines.GetValue(f, row) <> ""), lines.GetValue(trigger, row) <> "")
+                            If Not filled Then Continue For
+                            lines.SetValue("Code", i, key)
+                            If lines.GetValue("LineId", i) = "" Then
+                                lines.SetValue("LineId", i, nextId.ToString())
                                 nextId += 1
                             End If
-                            Insert(lines, r)
+                            Insert(lines, lines.Records(i))
                         Next
                     Next
                     tx.Commit()
@@ -327,9 +329,9 @@ Namespace boUIExt
         End Function
 
         Private Sub Insert(ds As DBDataSource, record As Dictionary(Of String, String))
-            App.Execute("insert into [" & ds.TableName & "] (" & String.Join(", ", ds.Fields.Select(Function(f) "[" & f & "]")) & ") values (" &
-                        String.Join(", ", ds.Fields.Select(Function(f, i) "@p" & i)) & ")",
-                        ds.Fields.Select(Function(f) If(record.ContainsKey(f) AndAlso record(f) <> "", CObj(record(f)), Nothing)).ToArray())
+            App.Execute("insert into [" & ds.TableName & "] (" & String.Join(", ", ds.Names.Select(Function(f) "[" & f & "]")) & ") values (" &
+                        String.Join(", ", ds.Names.Select(Function(f, i) "@p" & i)) & ")",
+                        ds.Names.Select(Function(f) If(record.ContainsKey(f) AndAlso record(f) <> "", CObj(record(f)), Nothing)).ToArray())
         End Sub
 
         ''' <summary>A value that the user changes turns OK mode into UPDATE mode.</summary>
@@ -472,7 +474,7 @@ Namespace boUIExt
             Next
             Dim list = App.Query(sql, args.ToArray())
             Dim chosen As New DataTable(App)
-            chosen.Columns.AddRange(list.Columns)
+            chosen.Names.AddRange(list.Columns)
             For Each r In list.Rows.Where(Function(x) keys.Contains(x(0))).Take(If(cfl.MultiSelection, Integer.MaxValue, 1))
                 chosen.Rows.Add()
                 For c = 0 To r.Length - 1

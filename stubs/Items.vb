@@ -308,7 +308,7 @@ Namespace boUIExt
             Next
         End Sub
 
-        Friend ReadOnly Property Source As IRecords
+        Friend ReadOnly Property Source As RecordSet
             Get
                 If SourceTable <> "" Then Return Item.Form.DataSources.DBDataSources(SourceTable)
                 Return Item.Form.DataSources.DataTables(SourceDt)
