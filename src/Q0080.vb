@@ -271,6 +271,7 @@ Public Class Q0080
                                 iodbds_Q0082.SetValue("U_CharCode", ioDtTemp.GetValue("U_CharCode", liRow2))
                                 iodbds_Q0082.SetValue("U_CharName", ioDtTemp.GetValue("U_CharName", liRow2))
                                 iodbds_Q0082.SetValue("U_JudgeStd", ioDtTemp.GetValue("U_JudgeStd", liRow2))
+                                iodbds_Q0082.SetValue("U_Judge", ioDtTemp.GetValue("U_Judge", liRow2))
                                 iodbds_Q0082.SetValue("U_QcRsltGp", ioDtTemp.GetValue("U_QcRsltGp", liRow2))
                                 iodbds_Q0082.SetValue("U_RangeType", ioDtTemp.GetValue("U_RangeType", liRow2))
                                 iodbds_Q0082.SetValue("U_LowLimit", ioDtTemp.GetValue("U_LowLimit", liRow2))

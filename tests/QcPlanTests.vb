@@ -8,7 +8,7 @@ Public Class QcPlanTests
         app.Execute("insert into [@Q0070] (Code, Name, U_SamplType, U_SamplRate) values ('S1', 'Tenth', '2', '10')")
         app.Execute("insert into [@Q0040] (Code, Name, U_Sampling, U_SamplPlan) values ('P1', 'Cut', 'N', ''), ('P2', 'Weld', 'Y', 'S1')")
         app.Execute("insert into [@Q0060] (Code, Name, U_Sampling, U_SamplPlan, U_QcRsltGp, U_JudgeStd) values ('C1', 'Length', 'Y', 'S1', 'G60', 'Y'), ('C2', 'Width', 'N', '', 'G60', 'N')")
-        app.Execute("insert into [@Q0041] (Code, LineId, U_CharCode, U_CharName, U_QcRsltGp) values ('P1', 1, 'C1', 'Length', ''), ('P1', 2, 'C2', 'Width', 'G41')")
+        app.Execute("insert into [@Q0041] (Code, LineId, U_CharCode, U_CharName, U_QcRsltGp, U_Judge) values ('P1', 1, 'C1', 'Length', '', 'Y'), ('P1', 2, 'C2', 'Width', 'G41', 'N')")
         Dim f = app.Open("Q0080")
         f.ClickCell("Mtx_10", "ChkAll", 1)
         f.ChooseFromList("Mtx_10", "PcsCode", 1, {"P1", "P2"})
@@ -19,7 +19,7 @@ Public Class QcPlanTests
     Public Sub ProcessesFillCharacteristicsAndSamplingRules()
         Dim f = Plan().Item2
         Assert.Equal("10:P1,20:P2,30:", Recs(f, "@Q0081", "U_PcsNo", "U_PcsCode"))
-        Assert.Equal("10:C1:Y:G60,10:C2:N:G41", Recs(f, "@Q0082", "U_PcsNo", "U_CharCode", "U_Sampling", "U_QcRsltGp"))
+        Assert.Equal("10:C1:Y:G60:Y,10:C2:N:G41:N", Recs(f, "@Q0082", "U_PcsNo", "U_CharCode", "U_Sampling", "U_QcRsltGp", "U_Judge"))
         Assert.Equal("3:10:C1:S1,2:20::S1", Recs(f, "@Q0083", "U_Level", "U_PcsNo", "U_CharCode", "U_SamplPlan"))
         Dim m30 As Matrix = f.Items("Mtx_30").Specific
         f.EnterValue("Mtx_30", "Level", 3, "2")
