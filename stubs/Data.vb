@@ -18,16 +18,20 @@ Namespace boUIExt
         End Property
 
         ''' <summary>The value in that record (at Pos where row is -1), "" past the last one.</summary>
-        Friend Function Cell(name As String, row As Integer) As String
+        Public Function GetValue(name As String, Optional row As Integer = -1) As String
             If row < 0 Then row = Pos
             Dim v As String = Nothing
             If row < Records.Count Then Records(row).TryGetValue(name, v)
             Return If(v, "")
         End Function
 
-        Friend Sub SetCell(name As String, row As Integer, value As String)
+        Public Sub SetValue(name As String, row As Integer, value As String)
             If Not Names.Contains(name) Then Throw New ArgumentException("No field " & name)
             Records(If(row < 0, Pos, row))(name) = If(value, "")
+        End Sub
+
+        Public Sub SetValue(name As String, value As String)
+            SetValue(name, -1, value)
         End Sub
 
         Friend Overridable Sub AddBlank(index As Integer)
@@ -68,18 +72,6 @@ Namespace boUIExt
             End Get
         End Property
 
-        Public Function GetValue(field As String, Optional row As Integer = -1) As String
-            Return Cell(field, row)
-        End Function
-
-        Public Sub SetValue(field As String, row As Integer, value As String)
-            SetCell(field, row, value)
-        End Sub
-
-        Public Sub SetValue(field As String, value As String)
-            SetCell(field, -1, value)
-        End Sub
-
         ''' <summary>A blank record with the columns' defaults.</summary>
         Public Sub InsertRecord(index As Integer, Optional moveOffset As Boolean = True)
             AddBlank(index)
@@ -104,13 +96,13 @@ Namespace boUIExt
             Dim t As New System.Data.DataTable()
             Dim d As Decimal
             For Each c In Names
-                Dim numeric = Enumerable.Range(0, Count).All(Function(i) Cell(c, i) = "" OrElse Decimal.TryParse(Cell(c, i), NumberStyles.Number, CultureInfo.InvariantCulture, d))
+                Dim numeric = Enumerable.Range(0, Count).All(Function(i) GetValue(c, i) = "" OrElse Decimal.TryParse(GetValue(c, i), NumberStyles.Number, CultureInfo.InvariantCulture, d))
                 t.Columns.Add(c, If(numeric, GetType(Decimal), GetType(String)))
             Next
             For i = 0 To Count - 1
                 Dim r = t.NewRow()
                 For Each c In Names
-                    If Cell(c, i) <> "" Then r(c) = If(t.Columns(c).DataType Is GetType(Decimal), CObj(Decimal.Parse(Cell(c, i), NumberStyles.Number, CultureInfo.InvariantCulture)), Cell(c, i))
+                    If GetValue(c, i) <> "" Then r(c) = If(t.Columns(c).DataType Is GetType(Decimal), CObj(Decimal.Parse(GetValue(c, i), NumberStyles.Number, CultureInfo.InvariantCulture)), GetValue(c, i))
                 Next
                 t.Rows.Add(r)
             Next
@@ -149,18 +141,6 @@ Namespace boUIExt
                 Rows.Offset = v
             End Set
         End Property
-
-        Public Function GetValue(column As String, Optional row As Integer = -1) As String
-            Return Cell(column, row)
-        End Function
-
-        Public Sub SetValue(column As String, row As Integer, value As String)
-            SetCell(column, row, value)
-        End Sub
-
-        Public Sub SetValue(column As String, value As String)
-            SetCell(column, -1, value)
-        End Sub
 
         Public ReadOnly Property IsEmpty As Boolean
             Get
@@ -219,7 +199,7 @@ Namespace boCore
             Dim records As boUIExt.RecordSet = source
             Dim max = 0, v = 0
             For i = 0 To records.Count - 1
-                If Integer.TryParse(records.Cell(column, i), v) AndAlso v > max Then max = v
+                If Integer.TryParse(records.GetValue(column, i), v) AndAlso v > max Then max = v
             Next
             Return max
         End Function

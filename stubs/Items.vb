@@ -345,7 +345,7 @@ Namespace boUIExt
             Selected.Clear()
             For i = 0 To Source.Count - 1
                 Dim record = i
-                Rows.Add(Bound.ToDictionary(Function(c) c.UniqueID, Function(c) Source.Cell(c.Field, record)))
+                Rows.Add(Bound.ToDictionary(Function(c) c.UniqueID, Function(c) Source.GetValue(c.Field, record)))
             Next
         End Sub
 
@@ -359,7 +359,7 @@ Namespace boUIExt
             End While
             For r = 1 To Rows.Count
                 For Each c In Bound
-                    Source.SetCell(c.Field, r - 1, GetValue(c.UniqueID, r))
+                    Source.SetValue(c.Field, r - 1, GetValue(c.UniqueID, r))
                 Next
             Next
         End Sub
@@ -367,14 +367,14 @@ Namespace boUIExt
         ''' <summary>The row's bound cells into the source record at its offset.</summary>
         Public Sub GetLineData(row As Integer)
             For Each c In Bound
-                Source.SetCell(c.Field, Source.Pos, GetValue(c.UniqueID, row))
+                Source.SetValue(c.Field, Source.Pos, GetValue(c.UniqueID, row))
             Next
         End Sub
 
         ''' <summary>The source record at its offset into the row's bound cells.</summary>
         Public Sub SetLineData(row As Integer)
             For Each c In Bound
-                Rows(row - 1)(c.UniqueID) = Source.Cell(c.Field, Source.Pos)
+                Rows(row - 1)(c.UniqueID) = Source.GetValue(c.Field, Source.Pos)
             Next
         End Sub
 
@@ -418,7 +418,7 @@ Namespace boUIExt
         Friend Sub SetCellByUser(row As Integer, column As String, value As String)
             Rows(row - 1)(column) = value
             Dim c = Columns(column)
-            If c.Field <> "" AndAlso row - 1 < Source.Count Then Source.SetCell(c.Field, row - 1, value)
+            If c.Field <> "" AndAlso row - 1 < Source.Count Then Source.SetValue(c.Field, row - 1, value)
         End Sub
     End Class
 
