@@ -624,7 +624,7 @@ Public Class Q0080
                             ' Single quotes are doubled so that codes and descriptions stay inside
                             ' their SQL string literals.
                             lsSql = lsSql & "union all" & vbCrLf &
-                                    "select " & Convert.ToString(liLine) & ",'" & Replace(lsPcsCode, "'", "''") & "','" & Replace(lsPcsDesp, "'", "''") & "'," & Convert.ToString(liPcsNo) & vbCrLf
+                                    "select " & Convert.ToString(liLine) & ",'" & Replace(lsPcsCode, "'", "''") & "','" & Replace(lsPcsDesp, "'", "''") & "'," & Convert.ToString(liPcsNo)
                             liLine += 1
                         End If
                     Next

@@ -2,6 +2,7 @@
 ' keeps its forms in memory, opens them from their XML views and keeps the company's data in SQLite.
 Imports System.Globalization
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports Microsoft.Data.Sqlite
 
 Namespace boUIExt
@@ -20,7 +21,7 @@ Namespace boUIExt
             Db.Open()
             Forms = New Forms(Me)
             ' The client's own item master table.
-            Execute("create table if not exists OITM (ItemCode text primary key, ItemName text)")
+            Execute("create table if not exists OITM (ItemCode text not null primary key, ItemName text)")
         End Sub
 
         ''' <summary>Opens the company database at that path, creating it when new; the client session.</summary>
@@ -48,9 +49,11 @@ Namespace boUIExt
             End Using
         End Sub
 
+        ''' <summary>The SQL read as the client's database reads it: isnull is ifnull, and a number run into a keyword ends before it.</summary>
         Friend Function Command(sql As String, args As Object()) As SqliteCommand
             Dim cmd = Db.CreateCommand()
-            cmd.CommandText = sql
+            sql = Regex.Replace(sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase)
+            cmd.CommandText = Regex.Replace(sql, "\b(\d+)(union|from|where|order|and|or)\b", "$1 $2", RegexOptions.IgnoreCase)
             For i = 0 To args.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, If(args(i), DBNull.Value))
             Next

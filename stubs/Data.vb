@@ -47,13 +47,15 @@ Namespace boUIExt
         Inherits RecordSet
         Friend ReadOnly TableName As String
         Friend ReadOnly Defaults As New Dictionary(Of String, String)
+        Private ReadOnly Types As New Dictionary(Of String, Type)
         Public Property Offset As Integer
 
         Friend Sub New(app As Application, table As String)
             TableName = table
-            For Each r In app.Query("select name, dflt_value from pragma_table_info(@p0)", table).Rows
+            For Each r In app.Query("select name, dflt_value, type from pragma_table_info(@p0)", table).Rows
                 Names.Add(r(0))
                 Defaults(r(0)) = r(1).Trim("'"c)
+                Types(r(0)) = If(r(2) = "INTEGER" OrElse r(2) = "REAL", GetType(Decimal), GetType(String))
             Next
         End Sub
 
@@ -91,23 +93,26 @@ Namespace boUIExt
             Offset = 0
         End Sub
 
-        ''' <summary>DataTable.Select over the records: a column whose values are all numbers (or empty) is numeric, and strings in double quotes become literals.</summary>
+        ''' <summary>DataTable.Select over the records, each field typed as its table declares it; strings in double quotes become literals; indices in record order.</summary>
         Public Function SelectRecords(filter As String) As Integer()
             Dim t As New System.Data.DataTable()
             Dim d As Decimal
             For Each c In Names
-                Dim numeric = Enumerable.Range(0, Count).All(Function(i) GetValue(c, i) = "" OrElse Decimal.TryParse(GetValue(c, i), NumberStyles.Number, CultureInfo.InvariantCulture, d))
-                t.Columns.Add(c, If(numeric, GetType(Decimal), GetType(String)))
+                t.Columns.Add(c, Types(c))
             Next
             For i = 0 To Count - 1
                 Dim r = t.NewRow()
                 For Each c In Names
-                    If GetValue(c, i) <> "" Then r(c) = If(t.Columns(c).DataType Is GetType(Decimal), CObj(Decimal.Parse(GetValue(c, i), NumberStyles.Number, CultureInfo.InvariantCulture)), GetValue(c, i))
+                    If Types(c) Is GetType(String) Then
+                        r(c) = GetValue(c, i)
+                    ElseIf Decimal.TryParse(GetValue(c, i), NumberStyles.Number, CultureInfo.InvariantCulture, d) Then
+                        r(c) = d
+                    End If
                 Next
                 t.Rows.Add(r)
             Next
             filter = Regex.Replace(filter, """([^""]*)""", Function(m) "'" & m.Groups(1).Value.Replace("'", "''") & "'")
-            Return t.Select(filter).Select(Function(r) t.Rows.IndexOf(r)).ToArray()
+            Return t.Select(filter).Select(Function(r) t.Rows.IndexOf(r)).Order().ToArray()
         End Function
 
         Public Function SelectRecord(filter As String) As Integer
@@ -154,7 +159,7 @@ Namespace boUIExt
         End Sub
 
         Public Sub ExecuteQuery(sql As String)
-            Dim result = App.Query(Regex.Replace(sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase))
+            Dim result = App.Query(sql)
             Names.Clear()
             Names.AddRange(result.Columns)
             Clear()

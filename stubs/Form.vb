@@ -461,6 +461,7 @@ Namespace boUIExt
         Private Sub Choose(it As Item, column As String, row As Integer, keys As String())
             App.Forms.ActiveForm = Me
             Dim m = TryCast(it.Specific, Matrix)
+            If m IsNot Nothing AndAlso Not ClickCell(it.UniqueID, column, row) Then Return
             Dim sp As ItemBase = it.Specific
             Dim cfl = ChooseFromLists(If(m Is Nothing, it.CflUid, m.Columns(column).ChooseFromListUID))
             Dim opening As New ChooseFromListEvent With {.BeforeAction = True, .FormUID = UniqueID, .ItemUID = it.UniqueID, .ColUID = column, .Row = row, .ChooseFromList = cfl}

@@ -7,7 +7,7 @@ Public Class ItemQcPlanTests
         Dim app = Client.Start()
         app.Execute("insert into [@Q0191] (Code, LineId, U_Code, U_Name) values ('Q0', 1, 'IQC', 'Incoming'), ('Q0', 2, 'FQC', 'Final')")
         app.Execute("insert into OITM values ('I1', 'Bolt'), ('I2', 'Nut'), ('   ', 'Blank')")
-        app.Execute("insert into [@M0241] values ('I1', 'V1', 'One'), ('I1', 'V2', 'Two')")
+        app.Execute("insert into [@M0241] values ('I1', '1', 'One'), ('I1', '1.0', 'Two'), ('I1', 'A', 'Three')")
         app.Execute("insert into [@Q0080] (Code, Name, U_Code, U_Version) values ('QP-1', 'Plan', 'QP', '1')")
         app.Execute("insert into [@Q0180] values ('I2', 'Nut')")
         Return app
@@ -66,15 +66,19 @@ Public Class ItemQcPlanTests
         item.ClickItem("Q0181")
         Dim f = app.Forms.ActiveForm
         Dim m30 As Matrix = f.Items("Mtx_30").Specific, m40 As Matrix = f.Items("Mtx_40").Specific
-        Assert.Equal("V1,V2", Column(f.Items("Mtx_20").Specific, "ItemVer"))
+        Assert.Equal("1,1.0,A", Column(f.Items("Mtx_20").Specific, "ItemVer"))
         f.EnterValue("Mtx_30", "QcPlan", 1, "Typed")
+        f.ChooseFromList("Mtx_30", "QcPlan", 2, {"QP-1"})
         Assert.Equal("", Recs(f, "@Q0182", "U_QcPlan"))
         f.ClickCell("Mtx_20", "ItemVer", 1)
         f.EnterValue("Mtx_30", "QcPlan", 1, "Typed")
         f.ChooseFromList("Mtx_30", "QcPlan", 2, {"QP-1"})
-        Assert.Equal("V1:IQC:Typed,V1:FQC:QP", Recs(f, "@Q0182", "U_ItemVer", "U_QcType", "U_QcPlan"))
+        Assert.Equal("1:IQC:Typed,1:FQC:QP", Recs(f, "@Q0182", "U_ItemVer", "U_QcType", "U_QcPlan"))
         f.ClickCell("Mtx_20", "ItemVer", 2)
         Assert.Equal(",", Column(m30, "QcPlan"))
+        f.ClickCell("Mtx_20", "ItemVer", 3)
+        f.EnterValue("Mtx_30", "QcPlan", 1, "Own")
+        Assert.Equal("1:IQC:Typed,1:FQC:QP,A:IQC:Own", Recs(f, "@Q0182", "U_ItemVer", "U_QcType", "U_QcPlan"))
         f.ClickCell("Mtx_20", "ItemVer", 1)
         Assert.Equal("Typed,QP", Column(m30, "QcPlan"))
 

@@ -36,9 +36,16 @@ Public Class MasterDataTests
     <InlineData("Q0050")>
     <InlineData("Q0090")>
     <InlineData("Q0150")>
+    <InlineData("Q0040")>
+    <InlineData("Q0080")>
     Public Sub PlainFormAddsFindsAndUpdates(formType As String)
         Dim app = Client.Start()
         Dim f = app.Open(formType)
+        f.EnterValue("Name", "None")
+        f.ClickItem("1")
+        f.ClickItem("1")
+        Assert.Contains("NOT NULL", app.StatusBarMessage)
+        Assert.Equal("", Rows($"select Name from [@{formType}]"))
         f.EnterValue("Code", "A")
         f.EnterValue("Name", "First")
         f.ClickItem("1")

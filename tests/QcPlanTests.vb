@@ -85,6 +85,17 @@ Public Class QcPlanTests
         f.ClickItem("1")
         Assert.Equal(1, m10.GetNextSelectedRow())
         Assert.Equal("Plan", Rows("select Name from [@Q0080]"))
+        f.ChooseFromList("Mtx_10", "PcsCode", 3, {"P1"})
+        f.EnterValue("Mtx_30", "Level", 3, "2")
+        f.ChooseFromList("Mtx_30", "PcsCode", 3, {"1"})
+        f.ChooseFromList("Mtx_30", "SamplPlan", 3, {"S1"})
+        f.EnterValue("Mtx_30", "Level", 4, "1")
+        f.ChooseFromList("Mtx_30", "SamplPlan", 4, {"S1"})
+        f.ClickItem("1")
+        Assert.Equal("3:10:C1,2:20:,2:10:,1::", Rows("select U_Level, U_PcsNo, U_CharCode from [@Q0083] order by LineId"))
+        f.DeleteRow("Mtx_10", 1)
+        f.ClickItem("1")
+        Assert.Equal("2:20,1:", Rows("select U_Level, U_PcsNo from [@Q0083] order by LineId"))
 
         f.DoubleClickItem("AtchEntry")
         Dim doc = app.Forms.ActiveForm
