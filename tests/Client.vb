@@ -5,7 +5,7 @@ Imports Microsoft.Data.Sqlite
 
 ''' <summary>A new company database with the add-on started, as the host starts it, and reads of its tables.</summary>
 Public Module Client
-    Private DbPath As String
+    <ThreadStatic> Private DbPath As String
 
     Public Function Start() As Application
         DbPath = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".db")
