@@ -100,15 +100,20 @@ Public Class QcPlanTests
         f.DoubleClickItem("AtchEntry")
         Dim doc = app.Forms.ActiveForm
         Assert.Equal("B1250", doc.TypeEx)
+        Assert.Equal(BoFormMode.fm_ADD_MODE, doc.Mode)
         doc.Close()
         Assert.Equal(BoFormMode.fm_OK_MODE, f.Mode)
         f.DoubleClickItem("AtchEntry")
         doc = app.Forms.ActiveForm
         doc.ClickItem("1")
-        doc.BusinessObject.GetByKey("1")
+        doc.ClickItem("1")
+        doc.BusinessObject.GetByKey("2")
         doc.Close()
-        Assert.Equal("1", f.Items("AtchEntry").Value)
+        Assert.Equal("2", f.Items("AtchEntry").Value)
         Assert.Equal(BoFormMode.fm_UPDATE_MODE, f.Mode)
+        f.ClickItem("1")
+        f.DoubleClickItem("AtchEntry")
+        Assert.Equal("2", app.Forms.ActiveForm.Items("DocEntry").Value)
 
         f.Resize(800, 600)
         Dim top = f.Items("Mtx_30").Top
