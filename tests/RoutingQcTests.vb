@@ -9,13 +9,13 @@ Public Class RoutingQcTests
         app.Execute("insert into [@Q0040] (Code, Name) values ('P1', 'Cut')")
         app.Execute("insert into [@Q0060] (Code, Name) values ('C1', 'Length'), ('C2', 'Width')")
         app.Execute("insert into [@Q0080] (Code, Name, U_Code, U_Version) values ('P01-2', 'Plan', 'P01', '2')")
-        app.Execute("insert into [@Q0081] (Code, LineId, U_PcsNo, U_PcsCode, U_PcsDesp, U_WorkCenter, U_IssueTask) values ('P01-2', 1, '10', 'P1', 'Cut', 'WC1', 'T1')")
+        app.Execute("insert into [@Q0081] (Code, LineId, U_PcsNo, U_PcsCode, U_PcsDesp, U_WorkCenter, U_IssueTask) values ('P01-2', 1, '10', 'P1', 'Cut', 'WC1', 'T1'), ('P01-2', 2, '30', 'P1', 'Cut', 'WC2', 'T3')")
         app.Execute("insert into [@Q0082] (Code, LineId, U_PcsNo, U_CharCode, U_CharName, U_Judge, U_LowLimit, U_UpLimit) values ('P01-2', 1, '10', 'C1', 'Length', 'Y', '1', '5'), ('P01-2', 2, '10', 'C2', 'Width', 'N', '', '')")
         Dim f = app.Open("M0090")
         f.ChooseFromList("QcPlan", {"P01-2"})
         f.EnterValue("Mtx_10", "PcsNo", 1, "100")
         f.ClickItem("Fld_50")
-        f.ChooseFromList("Q0PcsCode", {"P1"})
+        f.ChooseFromList("Q0PcsCode", {"10"})
         Return (app, f)
     End Function
 
@@ -28,16 +28,17 @@ Public Class RoutingQcTests
     Public Sub PlanProcessCopiesCharacteristicsForTheRoutingLine()
         Dim r = Routing()
         Dim app = r.Item1, f = r.Item2
+        Dim fields = Function() String.Join(" ", {"Q0PcsCode", "Q0PcsDesp", "Q0PcsNo", "Q0WC", "Q0IsueTsk"}.Select(Function(i) f.Items(i).Value))
         Assert.Equal("WC1,WC2", String.Join(",", CType(f.Items("Q0WC").Specific, ComboBox).ValidValues.Select(Function(v) v.Value)))
         Assert.Equal("P01 Plan 2 P01-2", String.Join(" ", {"QcPlan", "QcName", "QcVer", "QcCode"}.Select(Function(i) f.Items(i).Value)))
-        Assert.Equal("P1 Cut 10 WC1 T1", String.Join(" ", {"Q0PcsCode", "Q0PcsDesp", "Q0PcsNo", "Q0WC", "Q0IsueTsk"}.Select(Function(i) f.Items(i).Value)))
+        Assert.Equal("P1 Cut 10 WC1 T1", fields())
         Assert.Equal("C1:100:1,C2:100:2", Recs(f, "@M009EQ001", "U_CharCode", "U_PcsNo", "LineId"))
         Assert.Equal("C1,C2,", Chars(f))
         Dim m As Matrix = f.Items("Mtx_Q10").Specific
         Dim low = m.Columns("LowLimit").Index
         Assert.True(m.CommonSetting.GetCellEditable(1, low))
         Assert.False(m.CommonSetting.GetCellEditable(2, low))
-        f.ChooseFromList("Q0PcsCode", {"P1"})
+        f.ChooseFromList("Q0PcsCode", {"10"})
         Assert.Equal("C1:100:1,C2:100:2", Recs(f, "@M009EQ001", "U_CharCode", "U_PcsNo", "LineId"))
 
         f.EnterValue("Mtx_Q10", "CharCode", 3, "C9")
@@ -49,7 +50,9 @@ Public Class RoutingQcTests
         Assert.Equal("C1:1:5,C9::", Recs(f, "@M009EQ001", "U_CharCode", "U_LowLimit", "U_UpLimit"))
 
         f.AddRow("Mtx_10")
-        f.ClickCell("Mtx_10", "PcsNo", 2)
+        f.EnterValue("Mtx_10", "PcsNo", 2, "300")
+        f.ChooseFromList("Q0PcsCode", {"30"})
+        Assert.Equal("P1 Cut 30 WC2 T3", fields())
         Assert.Equal("", Chars(f))
         f.ClickCell("Mtx_10", "PcsNo", 1)
         Assert.Equal("C1,C9,", Chars(f))
