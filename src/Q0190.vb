@@ -228,9 +228,9 @@ Public Class Q0190 : Inherits FormExt
         If BeforeAction Then
             Dim liLineId As Integer
             Integer.TryParse(ioMtx_20.GetValue("LineId", ioMtx_20.ActiveRow), liLineId)
+            ioDt_Result.Rows.Offset = StartRow - 1
             ioMtx_30.GetLineData(StartRow)
 
-            ioDt_Result.Rows.Offset = StartRow - 1
             Dim lsEmpId As String = ioDt_Result.GetValue("U_EmpID")
             If Not String.IsNullOrEmpty(lsEmpId) Then
                 ioDbds_Q0193.RemoveRecords("[U_BsLine]=" & liLineId.ToString() & " and [U_EmpID]=""" & lsEmpId & """")

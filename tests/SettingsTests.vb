@@ -44,9 +44,12 @@ Public Class SettingsTests
         f.EnterValue("Mtx_30", "EmpID", 1, "E1")
         f.EnterValue("Mtx_30", "EmpID", 2, "E2")
         f.EnterValue("Mtx_30", "EmpID", 3, "E3")
+        f.DeleteRow("Mtx_30", 4)
         f.DeleteRow("Mtx_30", 2)
-        f.ClickCell("Mtx_20", "ObjType", 2)
         Dim m30 As Matrix = f.Items("Mtx_30").Specific
+        Assert.Equal("E1,E3", String.Join(",", Enumerable.Range(1, m30.VisualRowCount).Select(Function(r) m30.GetValue("EmpID", r))))
+        f.ClickCell("Mtx_20", "ObjType", 2)
+        m30 = f.Items("Mtx_30").Specific
         Assert.Equal(1, m30.VisualRowCount)
         f.EnterValue("Mtx_30", "EmpID", 1, "E9")
         Assert.Equal("E1:1,E3:1,E9:2", Recs(f, "@Q0193", "U_EmpID", "U_BsLine"))
