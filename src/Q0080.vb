@@ -515,8 +515,8 @@ Public Class Q0080
     End Sub
     Private Sub ioMtx_20_On_RowDelete(BeforeAction As Boolean, FormUID As String, ItemUID As String, StartRow As Integer, RowCount As Integer, ByRef BubbleEvent As Boolean) Handles ioMtx_20.On_RowDelete
         If BeforeAction = True Then
-            ioMtx_20.GetLineData(StartRow)
             ioDtDtl.Rows.Offset = StartRow - 1
+            ioMtx_20.GetLineData(StartRow)
             Dim liPcsNo As Integer
             Integer.TryParse(ioDtDtl.GetValue("U_PcsNo"), liPcsNo)
             Dim lsCharCode As String = ioDtDtl.GetValue("U_CharCode")

@@ -48,9 +48,11 @@ Public Class QcPlanTests
 
     <Fact>
     Public Sub CharacteristicsGridReachesQ0082()
-        Dim f = Plan().Item2
+        Dim r = Plan()
+        Dim app = r.Item1, f = r.Item2
         Dim m20 As Matrix = f.Items("Mtx_20").Specific
-        Assert.Equal("C1,C2,", String.Join(",", Enumerable.Range(1, m20.VisualRowCount).Select(Function(r) m20.GetValue("CharCode", r))))
+        Dim grid = Function() String.Join(",", Enumerable.Range(1, m20.VisualRowCount).Select(Function(i) m20.GetValue("CharCode", i)))
+        Assert.Equal("C1,C2,", grid())
         Dim low = m20.Columns("LowLimit").Index
         Assert.True(m20.CommonSetting.GetCellEditable(1, low))
         Assert.False(m20.CommonSetting.GetCellEditable(2, low))
@@ -58,13 +60,19 @@ Public Class QcPlanTests
         Assert.True(m20.CommonSetting.GetCellEditable(2, low))
         f.ClickCell("Mtx_10", "PcsCode", 2)
         Assert.Equal(1, m20.VisualRowCount)
-        f.ChooseFromList("Mtx_20", "CharCode", 1, {"C1"})
-        f.EnterValue("Mtx_20", "QcRsltGp", 1, "G9")
-        f.EnterValue("Mtx_20", "CharCode", 2, "C2")
-        Assert.Equal("10:C1,10:C2,20:C1:G9,20:C2:", Recs(f, "@Q0082", "U_PcsNo", "U_CharCode", "U_QcRsltGp").Replace(":G60", "").Replace(":G41", ""))
+        f.EnterValue("Mtx_20", "CharCode", 1, "C2")
+        f.EnterValue("Mtx_20", "CharName", 1, "Width")
+        f.ChooseFromList("Mtx_20", "CharCode", 2, {"C1"})
+        f.EnterValue("Mtx_20", "QcRsltGp", 2, "G9")
+        f.EnterValue("Mtx_20", "CharCode", 3, "C3")
+        f.EnterValue("Mtx_20", "CharName", 3, "Depth")
+        Assert.Equal("10:C1,10:C2,20:C2:,20:C1:G9,20:C3:", Recs(f, "@Q0082", "U_PcsNo", "U_CharCode", "U_QcRsltGp").Replace(":G60", "").Replace(":G41", ""))
         Assert.Contains("3:20:C1", Recs(f, "@Q0083", "U_Level", "U_PcsNo", "U_CharCode"))
-        f.DeleteRow("Mtx_20", 1)
-        Assert.Equal("10:C1,10:C2,20:C2", Recs(f, "@Q0082", "U_PcsNo", "U_CharCode"))
+        f.DeleteRow("Mtx_20", 4)
+        f.DeleteRow("Mtx_20", 2)
+        Assert.Equal("C2,C3", grid())
+        Assert.Equal("", app.StatusBarMessage)
+        Assert.Equal("10:C1,10:C2,20:C2,20:C3", Recs(f, "@Q0082", "U_PcsNo", "U_CharCode"))
         Assert.DoesNotContain("3:20:C1", Recs(f, "@Q0083", "U_Level", "U_PcsNo", "U_CharCode"))
     End Sub
 
