@@ -30,6 +30,11 @@ Public Module Client
         Return String.Join(",", Enumerable.Range(0, ds.Size).Where(Function(i) ds.GetValue(fields(0), i) <> "").Select(Function(i) String.Join(":", fields.Select(Function(c) ds.GetValue(c, i)))))
     End Function
 
+    ''' <summary>The matrix column's cells, joined by ",".</summary>
+    Public Function Column(m As Matrix, col As String) As String
+        Return String.Join(",", Enumerable.Range(1, m.VisualRowCount).Select(Function(r) m.GetValue(col, r)))
+    End Function
+
     ''' <summary>The query's rows, their columns joined by ":" and the rows by ",".</summary>
     Public Function Rows(sql As String) As String
         Using db As New SqliteConnection("Data Source=" & DbPath)

@@ -13,10 +13,6 @@ Public Class ItemQcPlanTests
         Return app
     End Function
 
-    Private Shared Function Column(m As Matrix, col As String) As String
-        Return String.Join(",", Enumerable.Range(1, m.VisualRowCount).Select(Function(r) m.GetValue(col, r)))
-    End Function
-
     <Fact>
     Public Sub ItemMasterButtonOpensPlanInOkModeOnly()
         Dim app = Setup()

@@ -16,7 +16,7 @@ Public Class ProcessItemSamplingTests
         f.EnterValue("Name", "Cut")
         f.ChooseFromList("Mtx_10", "CharCode", 1, {"C1", "C2"})
         Dim m As Matrix = f.Items("Mtx_10").Specific
-        Assert.Equal("1,2,3", String.Join(",", Enumerable.Range(1, m.VisualRowCount).Select(Function(r) m.GetValue("LineId", r))))
+        Assert.Equal("1,2,3", Column(m, "LineId"))
         f.ClickItem("Sampling")
         Assert.True(f.Items("SamplPlan").Enabled)
         f.ClickItem("1")
@@ -63,7 +63,7 @@ Public Class ProcessItemSamplingTests
         Dim app = Client.Start()
         Dim f = app.Open("Q0070")
         Dim m As Matrix = f.Items("Mtx_10").Specific
-        Assert.Equal("@ItemCode,@ItemVer,@Quantity,@SamplQty *", String.Join(",", Enumerable.Range(1, m.VisualRowCount).Select(Function(r) m.GetValue("ParamVal", r))))
+        Assert.Equal("@ItemCode,@ItemVer,@Quantity,@SamplQty *", Column(m, "ParamVal"))
         f.EnterValue("SamplType", "3")
         Assert.Equal("100", f.Items("SamplRate").Value)
         Assert.False(Editable(f, "SamplRate", BoAutoFormMode.afm_Add) OrElse Editable(f, "CusSql", BoAutoFormMode.afm_Add) OrElse Editable(f, "Mtx_10", BoAutoFormMode.afm_Ok))

@@ -51,8 +51,7 @@ Public Class QcPlanTests
         Dim r = Plan()
         Dim app = r.Item1, f = r.Item2
         Dim m20 As Matrix = f.Items("Mtx_20").Specific
-        Dim grid = Function() String.Join(",", Enumerable.Range(1, m20.VisualRowCount).Select(Function(i) m20.GetValue("CharCode", i)))
-        Assert.Equal("C1,C2,", grid())
+        Assert.Equal("C1,C2,", Column(m20, "CharCode"))
         Dim low = m20.Columns("LowLimit").Index
         Assert.True(m20.CommonSetting.GetCellEditable(1, low))
         Assert.False(m20.CommonSetting.GetCellEditable(2, low))
@@ -70,7 +69,7 @@ Public Class QcPlanTests
         Assert.Contains("3:20:C1", Recs(f, "@Q0083", "U_Level", "U_PcsNo", "U_CharCode"))
         f.DeleteRow("Mtx_20", 4)
         f.DeleteRow("Mtx_20", 2)
-        Assert.Equal("C2,C3", grid())
+        Assert.Equal("C2,C3", Column(m20, "CharCode"))
         Assert.Equal("", app.StatusBarMessage)
         Assert.Equal("10:C1,10:C2,20:C2,20:C3", Recs(f, "@Q0082", "U_PcsNo", "U_CharCode"))
         Assert.DoesNotContain("3:20:C1", Recs(f, "@Q0083", "U_Level", "U_PcsNo", "U_CharCode"))

@@ -20,8 +20,7 @@ Public Class RoutingQcTests
     End Function
 
     Private Shared Function Chars(f As Form) As String
-        Dim m As Matrix = f.Items("Mtx_Q10").Specific
-        Return String.Join(",", Enumerable.Range(1, m.VisualRowCount).Select(Function(r) m.GetValue("CharCode", r)))
+        Return Column(f.Items("Mtx_Q10").Specific, "CharCode")
     End Function
 
     <Fact>

@@ -47,7 +47,7 @@ Public Class SettingsTests
         f.DeleteRow("Mtx_30", 4)
         f.DeleteRow("Mtx_30", 2)
         Dim m30 As Matrix = f.Items("Mtx_30").Specific
-        Assert.Equal("E1,E3", String.Join(",", Enumerable.Range(1, m30.VisualRowCount).Select(Function(r) m30.GetValue("EmpID", r))))
+        Assert.Equal("E1,E3", Column(m30, "EmpID"))
         f.ClickCell("Mtx_20", "ObjType", 2)
         m30 = f.Items("Mtx_30").Specific
         Assert.Equal(1, m30.VisualRowCount)
@@ -57,7 +57,7 @@ Public Class SettingsTests
         f = app.Open("Q0190")
         f.ClickCell("Mtx_20", "ObjType", 1)
         m30 = f.Items("Mtx_30").Specific
-        Assert.Equal("E1,E3,", String.Join(",", Enumerable.Range(1, m30.VisualRowCount).Select(Function(r) m30.GetValue("EmpID", r))))
+        Assert.Equal("E1,E3,", Column(m30, "EmpID"))
         f.DeleteRow("Mtx_20", 1)
         f.ClickItem("1")
         Assert.Equal("E9:2", Rows("select U_EmpID, U_BsLine from [@Q0193]"))
