@@ -376,6 +376,7 @@ Public Class Q0080
             ioMtx_20.LoadFromDataSource()
 
             '同时删联级次数不是1的数据层
+            ioMtx_30.FlushToDataSource()
             iodbds_Q0083.RemoveRecords("[U_PcsNo]=" & liPcsNo.ToString() & " and [U_Level]<>1")
             ioMtx_30.LoadFromDataSource()
         End If
@@ -391,6 +392,7 @@ Public Class Q0080
             ' All affected rows are taken to belong to the same process, the one shown in ioDtDtl.
             ' The Q0081 row is looked up from the first affected row only.
             Dim liRow As Integer = iodbds_Q0081.SelectRecord("[U_PcsNo]=" & Convert.ToString(ioDtDtl.GetValue("U_PcsNo", pVal.Row - 1)))
+            ioMtx_30.FlushToDataSource()
             If iodbds_Q0083.Size > 0 AndAlso String.IsNullOrEmpty(iodbds_Q0083.GetValue("U_Level", iodbds_Q0083.Size - 1)) Then
                 iodbds_Q0083.RemoveRecord(iodbds_Q0083.Size - 1)
             End If
@@ -524,6 +526,7 @@ Public Class Q0080
                 ' Removal is by process and code, not by grid position, because grid LineIds are
                 ' display numbers only. The blank input row has no code and so nothing in Q0082 to
                 ' remove.
+                ioMtx_30.FlushToDataSource()
                 iodbds_Q0082.RemoveRecords("[U_PcsNo]=" & liPcsNo.ToString & " and [U_CharCode]=" & """" + lsCharCode + """")
                 iodbds_Q0083.RemoveRecords("[U_PcsNo]=" & liPcsNo.ToString & " and [U_CharCode]=" & """" + lsCharCode + """ and [U_Level]=3")
                 ioMtx_30.LoadFromDataSource()

@@ -319,14 +319,14 @@ Public Class Q0190 : Inherits FormExt
 
     ''' <summary>
     ''' Rows get LineIds 1 to n in the order found, so three matching records become 1, 2, 3.
-    ''' Values outside 1 to the row count of ioMtx_20 leave the list empty.
+    ''' Values outside 1 to the largest LineId of ioMtx_20 leave the list empty.
     ''' </summary>
     Private Sub LoadMatrix_30(ByRef liRow As Integer)
 
         ioDt_Result.Rows.Clear()
 
 
-        If liRow > 0 AndAlso liRow <= ioMtx_20.VisualRowCount Then
+        If liRow > 0 AndAlso liRow <= Methods.GetMaxId(ioDbds_Q0192, "LineId") Then
 
             Dim liOffset As Integer()
 

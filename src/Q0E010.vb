@@ -23,6 +23,7 @@ Public Class Q0E010
     Private ioDbds_M0091 As DBDataSource
     Private ioDbds_M009EQ001 As DBDataSource
     Private ioDt_CharDtl As DataTable
+    Private isQ0_PcsNo As String
 
 #Region "表单及控件事件"
     ' 表单创建完毕事件
@@ -75,6 +76,8 @@ Public Class Q0E010
 
     ' ioEdit_Q0PcsCode选择带出事件
     Private Sub ioEdit_Q0PcsCode_On_ChooseFromList(ByVal FormUID As String, ByVal pVal As ChooseFromListEvent, ByRef BubbleEvent As Boolean) Handles ioEdit_Q0PcsCode.On_ChooseFromList
+        ' The step before the choice, so that a different step can replace the line's items.
+        If pVal.BeforeAction Then isQ0_PcsNo = ioDbds_M0091.GetValue("U_Q0_PcsNo")
         ' AffectsRowCount is 0 when the list was closed without a choice, and then nothing is
         ' copied.
         If Not pVal.BeforeAction AndAlso pVal.AffectsRowCount > 0 Then
@@ -92,6 +95,11 @@ Public Class Q0E010
                 Dim lsQcCode As String = ioDbds_M0090.GetValue("U_Q0_QcCode", 0)
                 Dim lsSql As String
 
+                ' A different step than before replaces the items of this routing line.
+                If isQ0_PcsNo <> liQ0_PcsNo.ToString Then
+                    ioDbds_M009EQ001.RemoveRecords("[U_PcsNo]=""" & liPcsNo.ToString & """")
+                    Mtx_40_LoadFromDBDS(liPcsNo)
+                End If
 
                 ' SelectRecord returns -1 only when no line for this step exists yet, so items are
                 ' copied once per step and picking the same step again adds no duplicates (and

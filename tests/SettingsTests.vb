@@ -61,6 +61,11 @@ Public Class SettingsTests
         f.DeleteRow("Mtx_20", 1)
         f.ClickItem("1")
         Assert.Equal("E9:2", Rows("select U_EmpID, U_BsLine from [@Q0193]"))
+        f.EnterValue("Mtx_20", "ObjType", 2, "17")
+        f.EnterValue("Mtx_30", "EmpID", 1, "E7")
+        f.DeleteRow("Mtx_20", 1)
+        f.ClickCell("Mtx_20", "ObjType", 1)
+        Assert.Equal("E7,", Column(f.Items("Mtx_30").Specific, "EmpID"))
 
         f.ClickItem("ItemQc")
         Assert.Equal("Q0180", app.Forms.ActiveForm.TypeEx)
