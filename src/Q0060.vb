@@ -54,7 +54,7 @@ Public Class Q0060
     ''' Handles the item type combo. Freezing hides the redraw while several attributes change, and
     ''' Finally unfreezes the form even when SetItemEnabled throws.
     ''' </summary>
-    Private Sub ioCmb_Type_On_ComboSelect(FormUID As String, pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles ioCmb_ItemType.On_ComboSelect
+    Private Sub ioCmb_ItemType_On_ComboSelect(FormUID As String, pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles ioCmb_ItemType.On_ComboSelect
 
         If pVal.BeforeAction = False Then
             Try

@@ -144,7 +144,7 @@ Public Class Q0080
 
 #Region "取样单回填"
     '取样单回填
-    Private Sub Z11640_On_Form_SonClose(BeforeAction As Boolean, SonForm As Form, ByRef BubbleEvent As Boolean) Handles Me.On_Form_SonClose
+    Private Sub Q0080_On_Form_SonClose(BeforeAction As Boolean, SonForm As Form, ByRef BubbleEvent As Boolean) Handles Me.On_Form_SonClose
         If BeforeAction = True AndAlso SonForm IsNot Nothing Then
             If SonForm.TypeEx = "B1250" Then '取样单
                 Dim iodbds As DBDataSource = SonForm.DataSources.DBDataSources("@B1250")

@@ -6,12 +6,12 @@ Public NotInheritable Class Q0181
 
 #Region "初始化业务窗体"
 
-    ''' <summary>[事件方法-Z07011-窗口创建后/当创建标准窗口后,需要处理的其他内容,在此方法内书写代码]</summary>
+    ''' <summary>[事件方法-Q0181-窗口创建后/当创建标准窗口后,需要处理的其他内容,在此方法内书写代码]</summary>
     ''' <param name="BeforeAction">[参数-/true-前事件 /false-后事件]</param>
     ''' <param name="CreationParam">[参数-/窗体创建参数(BeforeAction为true,传入一个空的创建参数,否则是已填入的参数)]</param>
     ''' <param name="BubbleEvent">[参数-/true-向帽窗体传递,非触发窗体是否处理事件 /false-向帽窗体传递,非触发窗体不处理事件]</param>
     ''' <remarks>使用Me.MyForm使用已经创建的窗体/使用Me.MyApplication.CreateObject创建新的窗体创建参数,如果BeforeAction为true,则使用Me.MyApplication.Forms.AddEx(CreationParam)将窗体添加到窗体集合</remarks>
-    Private Sub Z07011_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As boUIExt.FormCreationParams, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Create
+    Private Sub Q0181_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As boUIExt.FormCreationParams, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Create
         ' Runs only in the after-event, once the standard form exists.
         If BeforeAction = False Then
             Dim RelativeItem As boUIExt.Item
@@ -67,7 +67,7 @@ Public NotInheritable Class Q0181
         End If
     End Sub
 
-    Private Sub Z07012_On_FormData_Load(pVal As boEXT.BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles MyBase.On_FormData_Load
+    Private Sub Q0181_On_FormData_Load(pVal As boEXT.BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles MyBase.On_FormData_Load
         If pVal.BeforeAction = False Then
             ' Re-enabled on every completed data load.
             ioBtn_New.Item.Enabled = True

@@ -25,7 +25,7 @@ Public Class Q0190 : Inherits FormExt
 
     Private ioDt_Result As DataTable
 
-    Private Sub Q0010_On_Form_Create(BeforeAction As Boolean, CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Create
+    Private Sub Q0190_On_Form_Create(BeforeAction As Boolean, CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Create
         If BeforeAction Then Exit Sub
 
         ioBtn_OK = GetItemSpecific("1")

@@ -27,7 +27,7 @@ Public Class Q0E010
 
 #Region "表单及控件事件"
     ' 表单创建完毕事件
-    Private Sub Q0010_On_Form_Create(BeforeAction As Boolean, CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles Me.On_Form_Create
+    Private Sub Q0E010_On_Form_Create(BeforeAction As Boolean, CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles Me.On_Form_Create
         If Not BeforeAction Then
             ioBtn_OK = GetItemSpecific("1")
             ioCmb_Q0WorkCenter = GetItemSpecific("Q0WC")
