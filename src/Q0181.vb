@@ -1,5 +1,3 @@
-Imports boEXT = boUIExt
-
 ''' <summary>质检方案维护</summary>
 Public NotInheritable Class Q0181
     Inherits boUIExt.FormExt
@@ -26,27 +24,27 @@ Public NotInheritable Class Q0181
             ' has Left 10 and Width 65, the button gets Left 77 and Width 110.
             NewItem.Left = RelativeItem.Left + RelativeItem.Width + 2
             NewItem.Top = RelativeItem.Top
-            ioBtn_New = CType(NewItem.Specific, boUIExt.Button)
-            ioBtn_New.Caption = "质检方案维护"
+            ioBtn_ItemQc = NewItem.Specific
+            ioBtn_ItemQc.Caption = "质检方案维护"
         End If
     End Sub
 #End Region
 
 #Region "定义元素"
-    Private WithEvents ioBtn_New As boUIExt.Button
+    Private WithEvents ioBtn_ItemQc As boUIExt.Button
 #End Region
 
 
-    Private Sub ioBtn_New_On_Pressed(ByVal FormUID As String, ByVal pVal As boUIExt.ItemEvent, ByRef BubbleEvent As Boolean) Handles ioBtn_New.On_Pressed
+    Private Sub ioBtn_ItemQc_On_Pressed(ByVal FormUID As String, ByVal pVal As boUIExt.ItemEvent, ByRef BubbleEvent As Boolean) Handles ioBtn_ItemQc.On_Pressed
         If pVal.BeforeAction = False Then
             ' Opens only while browsing a record in OK or view mode. In any other mode, pressing
             ' the button does nothing.
-            If Me.MyForm.Mode = boEXT.BoFormMode.fm_OK_MODE OrElse Me.MyForm.Mode = boEXT.BoFormMode.fm_VIEW_MODE Then
+            If Me.MyForm.Mode = boUIExt.BoFormMode.fm_OK_MODE OrElse Me.MyForm.Mode = boUIExt.BoFormMode.fm_VIEW_MODE Then
                 Dim ItemCode As String
                 Dim ItemName As String
 
                 ItemCode = Me.GetItemSpecific("5").Value
-                ItemName = Me.GetItemSpecific("7").value
+                ItemName = Me.GetItemSpecific("7").Value
                 If String.IsNullOrEmpty(ItemCode) = False Then
                     ItemCode = ItemCode.Trim()
                 End If
@@ -56,21 +54,20 @@ Public NotInheritable Class Q0181
                     Return
                 End If
 
-                Dim pCp As boEXT.FormCreationParams = Me.MyApplication.CreateObject(boEXT.BoCreatableObjectType.cot_FormCreationParams)
+                Dim pCp As boUIExt.FormCreationParams = Me.MyApplication.CreateObject(boUIExt.BoCreatableObjectType.cot_FormCreationParams)
                 pCp.FormType = "Q0180"
-                pCp.Params.Add("ItemCode", ItemCode, boEXT.BoParamPermission.bopp_ReadWrite)
-                pCp.Params.Add("ItemName", ItemName, boEXT.BoParamPermission.bopp_ReadWrite)
+                pCp.Params.Add("ItemCode", ItemCode, boUIExt.BoParamPermission.bopp_ReadWrite)
+                pCp.Params.Add("ItemName", ItemName, boUIExt.BoParamPermission.bopp_ReadWrite)
                 pCp.Modal = True
-                Dim MyFp As boEXT.Form
-                MyFp = Me.MyApplication.Forms.AddEx(pCp)
+                Me.MyApplication.Forms.AddEx(pCp)
             End If
         End If
     End Sub
 
-    Private Sub Q0181_On_FormData_Load(pVal As boEXT.BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles MyBase.On_FormData_Load
+    Private Sub Q0181_On_FormData_Load(pVal As boUIExt.BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles MyBase.On_FormData_Load
         If pVal.BeforeAction = False Then
             ' Re-enabled on every completed data load.
-            ioBtn_New.Item.Enabled = True
+            ioBtn_ItemQc.Item.Enabled = True
         End If
     End Sub
 
