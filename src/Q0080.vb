@@ -245,8 +245,8 @@ Public Class Q0080
                     Dim lsWhere As String = "[U_PcsNo]=" & liPcsNo.ToString()
                     iodbds_Q0082.RemoveRecords(lsWhere)
 
-                    Dim lsPsciCode As String = iodbds_Q0081.GetValue("U_PcsCode", liRow)
-                    If Not String.IsNullOrEmpty(lsPsciCode) Then
+                    Dim lsPcsCode As String = iodbds_Q0081.GetValue("U_PcsCode", liRow)
+                    If Not String.IsNullOrEmpty(lsPcsCode) Then
                         ' The characteristic's own result group in @Q0041 wins. The @Q0060 group
                         ' is used only when the @Q0041 group is null or blank.
                         Dim lsSql As String = "select t10.U_CharCode, t10.U_CharName, t10.U_Judge,t10.U_RangeType, t10.U_LowLimit, t10.U_UpLimit, t11.U_Sampling, 
@@ -254,7 +254,7 @@ Public Class Q0080
                                         case when isnull(t10.U_QcRsltGp, '') = '' then t11.U_QcRsltGp else t10.U_QcRsltGp end U_QcRsltGp,
                                         t10.U_FixedValue,t10.U_UndValue,t10.U_Standard,t10.U_CheckMode,t10.U_CheckFreq,t10.U_CheckFQty,t10.U_ReCheckFr
                                     from [@Q0041] t10 inner join [@Q0060] t11 on t10.U_CharCode = t11.Code 
-                                    where t10.Code = '" & Replace(lsPsciCode, "'", "''") & "'"
+                                    where t10.Code = '" & Replace(lsPcsCode, "'", "''") & "'"
                         ioDtTemp.ExecuteQuery(lsSql)
                         If Not ioDtTemp.IsEmpty Then '明细数据
                             If iodbds_Q0082.Size > 0 AndAlso String.IsNullOrEmpty(iodbds_Q0082.GetValue("U_CharCode", iodbds_Q0082.Size - 1)) Then
@@ -474,26 +474,26 @@ Public Class Q0080
             Integer.TryParse(ioDtDtl.GetValue("U_PcsNo"), liPcsNo)
             Dim lsCharCode As String = ioDtDtl.GetValue("U_CharCode")
             If Not String.IsNullOrEmpty(lsCharCode) Then
-                Dim liLineId4082 As Integer
-                Integer.TryParse(ioDtDtl.GetValue("DbLineId"), liLineId4082)
-                Dim liRow4082 As Integer
-                liRow4082 = iodbds_Q0082.SelectRecord("[LineId]=" & liLineId4082.ToString)
+                Dim liLineIdQ0082 As Integer
+                Integer.TryParse(ioDtDtl.GetValue("DbLineId"), liLineIdQ0082)
+                Dim liRowQ0082 As Integer
+                liRowQ0082 = iodbds_Q0082.SelectRecord("[LineId]=" & liLineIdQ0082.ToString)
                 ' A result of -1 means no Q0082 row has this LineId yet. That is the case for new
                 ' rows, where DbLineId is "-1", and for unparsed values, which become 0.
-                If liRow4082 > -1 Then
-                    iodbds_Q0082.Offset = liRow4082
+                If liRowQ0082 > -1 Then
+                    iodbds_Q0082.Offset = liRowQ0082
                 Else
                     If iodbds_Q0082.Size > 0 AndAlso String.IsNullOrEmpty(iodbds_Q0082.GetValue("U_CharCode", iodbds_Q0082.Size - 1)) Then
                         iodbds_Q0082.RemoveRecord(iodbds_Q0082.Size - 1)
                     End If
-                    liLineId4082 = GetMaxId(iodbds_Q0082, "LineId") + 1
+                    liLineIdQ0082 = GetMaxId(iodbds_Q0082, "LineId") + 1
                     iodbds_Q0082.InsertRecord(iodbds_Q0082.Size, True)
-                    iodbds_Q0082.SetValue("LineId", liLineId4082.ToString)
+                    iodbds_Q0082.SetValue("LineId", liLineIdQ0082.ToString)
                     iodbds_Q0082.SetValue("U_PcsNo", ioDtDtl.GetValue("U_PcsNo"))
 
                     ' The new LineId is stored back in the grid row, so later validations update
                     ' this same Q0082 record instead of appending another one.
-                    ioDtDtl.SetValue("DbLineId", liLineId4082.ToString)
+                    ioDtDtl.SetValue("DbLineId", liLineIdQ0082.ToString)
                     ioMtx_20.SetLineData(pVal.Row)
                 End If
                 iodbds_Q0082.SetValue("U_CharCode", ioDtDtl.GetValue("U_CharCode"))
@@ -544,23 +544,23 @@ Public Class Q0080
             ' This is the same find-or-create step as in RowValidate, but only the result group is
             ' copied, so a combo change reaches Q0082 before the row is validated.
             If Not String.IsNullOrEmpty(lsCharCode) Then
-                Dim liLineId4082 As Integer
-                Integer.TryParse(ioDtDtl.GetValue("DbLineId"), liLineId4082)
-                Dim liRow4082 As Integer
-                liRow4082 = iodbds_Q0082.SelectRecord("[LineId]=" & liLineId4082.ToString)
-                If liRow4082 > -1 Then
-                    iodbds_Q0082.Offset = liRow4082
+                Dim liLineIdQ0082 As Integer
+                Integer.TryParse(ioDtDtl.GetValue("DbLineId"), liLineIdQ0082)
+                Dim liRowQ0082 As Integer
+                liRowQ0082 = iodbds_Q0082.SelectRecord("[LineId]=" & liLineIdQ0082.ToString)
+                If liRowQ0082 > -1 Then
+                    iodbds_Q0082.Offset = liRowQ0082
                 Else
                     If iodbds_Q0082.Size > 0 AndAlso String.IsNullOrEmpty(iodbds_Q0082.GetValue("U_CharCode", iodbds_Q0082.Size - 1)) Then
                         iodbds_Q0082.RemoveRecord(iodbds_Q0082.Size - 1)
                     End If
-                    liLineId4082 = GetMaxId(iodbds_Q0082, "LineId") + 1
+                    liLineIdQ0082 = GetMaxId(iodbds_Q0082, "LineId") + 1
                     iodbds_Q0082.InsertRecord(iodbds_Q0082.Size, True)
-                    iodbds_Q0082.SetValue("LineId", liLineId4082.ToString)
+                    iodbds_Q0082.SetValue("LineId", liLineIdQ0082.ToString)
                     iodbds_Q0082.SetValue("U_PcsNo", ioDtDtl.GetValue("U_PcsNo"))
 
 
-                    ioDtDtl.SetValue("DbLineId", liLineId4082.ToString)
+                    ioDtDtl.SetValue("DbLineId", liLineIdQ0082.ToString)
                     ioMtx_20.SetLineData(pVal.Row)
                 End If
                 iodbds_Q0082.SetValue("U_QcRsltGp", ioDtDtl.GetValue("U_QcRsltGp"))
@@ -604,12 +604,12 @@ Public Class Q0080
                     Dim lsSql As String = "select LineId, U_PcsCode, U_PcsDesp, U_PcsNo from [@Q0081] where 1 = 0" & vbCrLf
                     '待增加的产品信息过滤
                     Dim liLevel As Integer, liPcsNo As Integer
-                    Dim liListRow As New List(Of Integer)
+                    Dim liLevel2PcsNos As New List(Of Integer)
                     For liRow As Integer = 1 To Me.ioMtx_30.VisualRowCount
                         Integer.TryParse(ioMtx_30.GetValue("Level", liRow), liLevel)
                         If liLevel = 2 Then
                             Integer.TryParse(ioMtx_30.GetValue("PcsNo", liRow), liPcsNo)
-                            liListRow.Add(liPcsNo)
+                            liLevel2PcsNos.Add(liPcsNo)
                         End If
                     Next
 
@@ -621,7 +621,7 @@ Public Class Q0080
                         Integer.TryParse(iodbds_Q0081.GetValue("U_PcsNo", liRow), liPcsNo)
                         ' Rows whose process number is missing or not numeric parse to 0 and are
                         ' left out.
-                        If liPcsNo > 0 AndAlso Not liListRow.Contains(liPcsNo) Then
+                        If liPcsNo > 0 AndAlso Not liLevel2PcsNos.Contains(liPcsNo) Then
                             lsPcsCode = iodbds_Q0081.GetValue("U_PcsCode", liRow)
                             lsPcsDesp = iodbds_Q0081.GetValue("U_PcsDesp", liRow)
                             ' Single quotes are doubled so that codes and descriptions stay inside
@@ -640,16 +640,16 @@ Public Class Q0080
                         Dim lsSql As String = "select LineId, U_PcsNo, U_PcsCode, U_PcsDesp, U_CharCode, U_CharName from [@Q0083] where 1=0"
 
                         '待增加的行信息过滤
-                        Dim lsPiece As String, liLevel As Integer, liPcsNo As Integer
-                        Dim liListRow As New ArrayList
+                        Dim lsMtxCharCode As String, liLevel As Integer, liPcsNo As Integer
+                        Dim loLevel3Keys As New ArrayList
                         For liRow As Integer = 1 To Me.ioMtx_30.VisualRowCount
                             Integer.TryParse(ioMtx_30.GetValue("Level", liRow), liLevel)
                             If liLevel = 3 Then
                                 Integer.TryParse(ioMtx_30.GetValue("PcsNo", liRow), liPcsNo)
-                                lsPiece = ioMtx_30.GetValue("CharCode", liRow)
+                                lsMtxCharCode = ioMtx_30.GetValue("CharCode", liRow)
                                 ' Pairs already present at level 3 are keyed as "PcsNo-CharCode",
                                 ' for example "10-C01", and left out of the list.
-                                liListRow.Add(Convert.ToString(liPcsNo) & "-" & lsPiece)
+                                loLevel3Keys.Add(Convert.ToString(liPcsNo) & "-" & lsMtxCharCode)
                             End If
                         Next
 
@@ -668,7 +668,7 @@ Public Class Q0080
                             Integer.TryParse(iodbds_Q0082.GetValue("U_PcsNo", liRow), liPcsNo)
                             lsCharCode = iodbds_Q0082.GetValue("U_CharCode", liRow)
 
-                            If Not liListRow.Contains(Convert.ToString(liPcsNo) & "-" & lsCharCode) AndAlso liPcsNo > 0 Then
+                            If Not loLevel3Keys.Contains(Convert.ToString(liPcsNo) & "-" & lsCharCode) AndAlso liPcsNo > 0 Then
                                 lsCharName = iodbds_Q0082.GetValue("U_CharName", liRow)
                                 ' Moves the Q0081 current record to read the process code and
                                 ' description for this characteristic.
@@ -734,43 +734,43 @@ Public Class Q0080
                 Integer.TryParse(Me.ioMtx_10.GetValue("PcsNo", liRow), liPcsNo)
                 Dim lsCharCode As String, lsCharName As String, lsSampling As String
                 Dim ldLowLimit As Decimal, ldUpLimit As Decimal
-                Dim liRow4082 As Integer, liReCheckFr As Integer
+                Dim liRowQ0082 As Integer, liReCheckFr As Integer
                 ' Grid LineIds are display numbers 1..n. The link back to Q0082 is DbLineId.
-                Dim liRow4 As Integer = 1
-                For Each liRow4082 In Me.iodbds_Q0082.SelectRecords("[U_PcsNo]=" & Convert.ToString(liPcsNo))
-                    lsCharCode = Me.iodbds_Q0082.GetValue("U_CharCode", liRow4082)
-                    lsCharName = Me.iodbds_Q0082.GetValue("U_CharName", liRow4082)
-                    lsSampling = Me.iodbds_Q0082.GetValue("U_Sampling", liRow4082)
+                Dim liLine As Integer = 1
+                For Each liRowQ0082 In Me.iodbds_Q0082.SelectRecords("[U_PcsNo]=" & Convert.ToString(liPcsNo))
+                    lsCharCode = Me.iodbds_Q0082.GetValue("U_CharCode", liRowQ0082)
+                    lsCharName = Me.iodbds_Q0082.GetValue("U_CharName", liRowQ0082)
+                    lsSampling = Me.iodbds_Q0082.GetValue("U_Sampling", liRowQ0082)
 
                     ' Limits that cannot be parsed are shown as 0, because TryParse sets the
                     ' result to 0 on failure. The same applies to U_ReCheckFr.
-                    Decimal.TryParse(Me.iodbds_Q0082.GetValue("U_LowLimit", liRow4082), ldLowLimit)
-                    Decimal.TryParse(Me.iodbds_Q0082.GetValue("U_UpLimit", liRow4082), ldUpLimit)
-                    Integer.TryParse(Me.iodbds_Q0082.GetValue("U_ReCheckFr", liRow4082), liReCheckFr)
+                    Decimal.TryParse(Me.iodbds_Q0082.GetValue("U_LowLimit", liRowQ0082), ldLowLimit)
+                    Decimal.TryParse(Me.iodbds_Q0082.GetValue("U_UpLimit", liRowQ0082), ldUpLimit)
+                    Integer.TryParse(Me.iodbds_Q0082.GetValue("U_ReCheckFr", liRowQ0082), liReCheckFr)
                     ioDtDtl.Rows.Add(1, True)
 
-                    ioDtDtl.SetValue("LineId", liRow4.ToString)
+                    ioDtDtl.SetValue("LineId", liLine.ToString)
                     ioDtDtl.SetValue("U_PcsNo", liPcsNo.ToString)
                     ioDtDtl.SetValue("U_CharCode", lsCharCode)
                     ioDtDtl.SetValue("U_CharName", lsCharName)
                     ioDtDtl.SetValue("U_Sampling", lsSampling)
-                    ioDtDtl.SetValue("U_JudgeStd", Me.iodbds_Q0082.GetValue("U_JudgeStd", liRow4082))
-                    ioDtDtl.SetValue("U_QcRsltGp", Me.iodbds_Q0082.GetValue("U_QcRsltGp", liRow4082))
+                    ioDtDtl.SetValue("U_JudgeStd", Me.iodbds_Q0082.GetValue("U_JudgeStd", liRowQ0082))
+                    ioDtDtl.SetValue("U_QcRsltGp", Me.iodbds_Q0082.GetValue("U_QcRsltGp", liRowQ0082))
                     ioDtDtl.SetValue("U_LowLimit", ldLowLimit.ToString)
                     ioDtDtl.SetValue("U_UpLimit", ldUpLimit.ToString)
-                    ioDtDtl.SetValue("U_RangeType", Me.iodbds_Q0082.GetValue("U_RangeType", liRow4082))
+                    ioDtDtl.SetValue("U_RangeType", Me.iodbds_Q0082.GetValue("U_RangeType", liRowQ0082))
 
-                    ioDtDtl.SetValue("U_FixedValue", GetStandardStr(Me.iodbds_Q0082.GetValue("U_FixedValue", liRow4082)))
-                    ioDtDtl.SetValue("U_UndValue", GetStandardStr(Me.iodbds_Q0082.GetValue("U_UndValue", liRow4082)))
+                    ioDtDtl.SetValue("U_FixedValue", GetStandardStr(Me.iodbds_Q0082.GetValue("U_FixedValue", liRowQ0082)))
+                    ioDtDtl.SetValue("U_UndValue", GetStandardStr(Me.iodbds_Q0082.GetValue("U_UndValue", liRowQ0082)))
 
-                    ioDtDtl.SetValue("U_Standard", Me.iodbds_Q0082.GetValue("U_Standard", liRow4082))
-                    ioDtDtl.SetValue("U_CheckMode", Me.iodbds_Q0082.GetValue("U_CheckMode", liRow4082))
-                    ioDtDtl.SetValue("U_CheckFreq", Me.iodbds_Q0082.GetValue("U_CheckFreq", liRow4082))
-                    ioDtDtl.SetValue("U_CheckFQty", GetStandardStr(Me.iodbds_Q0082.GetValue("U_CheckFQty", liRow4082)))
+                    ioDtDtl.SetValue("U_Standard", Me.iodbds_Q0082.GetValue("U_Standard", liRowQ0082))
+                    ioDtDtl.SetValue("U_CheckMode", Me.iodbds_Q0082.GetValue("U_CheckMode", liRowQ0082))
+                    ioDtDtl.SetValue("U_CheckFreq", Me.iodbds_Q0082.GetValue("U_CheckFreq", liRowQ0082))
+                    ioDtDtl.SetValue("U_CheckFQty", GetStandardStr(Me.iodbds_Q0082.GetValue("U_CheckFQty", liRowQ0082)))
                     ioDtDtl.SetValue("U_ReCheckFr", liReCheckFr.ToString)
 
-                    ioDtDtl.SetValue("DbLineId", Me.iodbds_Q0082.GetValue("LineId", liRow4082))
-                    liRow4 += 1
+                    ioDtDtl.SetValue("DbLineId", Me.iodbds_Q0082.GetValue("LineId", liRowQ0082))
+                    liLine += 1
                 Next
             End If
             ioMtx_20.LoadFromDataSource()
