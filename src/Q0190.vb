@@ -75,7 +75,7 @@ Public Class Q0190 : Inherits FormExt
             MyForm.BusinessObject.GetByKey(key)
         End If
 
-        RefreshCaptialStatusVvs()
+        RefreshStatusVvs()
     End Sub
 
     Private Sub Q0190_On_Form_Resize(FormUID As String, pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Resize
@@ -109,7 +109,7 @@ Public Class Q0190 : Inherits FormExt
                 Next
             End If
             '入值
-            RefreshCaptialStatusVvs()
+            RefreshStatusVvs()
         End If
     End Sub
 
@@ -131,7 +131,7 @@ Public Class Q0190 : Inherits FormExt
                 ioDbds_Q0191.SetValue("LineId", i, Convert.ToString(i + 1))
             Next
             ioMtx_10.LoadFromDataSource()
-            RefreshCaptialStatusVvs()
+            RefreshStatusVvs()
             If MyForm.Mode = BoFormMode.fm_OK_MODE Then
                 MyForm.Mode = BoFormMode.fm_UPDATE_MODE
             End If
@@ -145,7 +145,7 @@ Public Class Q0190 : Inherits FormExt
     Private Sub Q0190_On_FormData_Load(pVal As BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles MyBase.On_FormData_Load
         If pVal.BeforeAction Then Exit Sub
 
-        RefreshCaptialStatusVvs()
+        RefreshStatusVvs()
 
         ' No document-type line is selected after a load, so the employee list starts empty.
         ioDt_Result.Rows.Clear()
@@ -175,10 +175,10 @@ Public Class Q0190 : Inherits FormExt
 
         Try
             MyForm.Freeze(True)
-            Dim liRow As Integer
+            Dim liLineId As Integer
             ' A LineId that does not parse leaves 0, which loads an empty employee list.
-            Integer.TryParse(ioMtx_20.GetValue("LineId", pVal.Row), liRow)
-            LoadMatrix_30(liRow)
+            Integer.TryParse(ioMtx_20.GetValue("LineId", pVal.Row), liLineId)
+            LoadMatrix_30(liLineId)
 
         Catch ex As Exception
             ' Errors go to the status bar instead of reaching the event caller.
@@ -296,7 +296,7 @@ Public Class Q0190 : Inherits FormExt
     ''' unsaved rows are included. Blank codes are skipped, a repeated code keeps its first
     ''' name, and choices are ordered by code.
     ''' </summary>
-    Private Sub RefreshCaptialStatusVvs()
+    Private Sub RefreshStatusVvs()
         Dim lSl As New SortedList(Of String, String)
         ioMtx_10.FlushToDataSource()
         Dim lsCode, lsName As String
@@ -321,16 +321,16 @@ Public Class Q0190 : Inherits FormExt
     ''' Rows get LineIds 1 to n in the order found, so three matching records become 1, 2, 3.
     ''' Values outside 1 to the largest LineId of ioMtx_20 leave the list empty.
     ''' </summary>
-    Private Sub LoadMatrix_30(ByRef liRow As Integer)
+    Private Sub LoadMatrix_30(ByRef liLineId As Integer)
 
         ioDt_Result.Rows.Clear()
 
 
-        If liRow > 0 AndAlso liRow <= Methods.GetMaxId(ioDbds_Q0192, "LineId") Then
+        If liLineId > 0 AndAlso liLineId <= Methods.GetMaxId(ioDbds_Q0192, "LineId") Then
 
             Dim liOffset As Integer()
 
-            liOffset = ioDbds_Q0193.SelectRecords("[U_BsLine]=" & liRow.ToString())
+            liOffset = ioDbds_Q0193.SelectRecords("[U_BsLine]=" & liLineId.ToString())
             For item As Integer = 0 To liOffset.Length - 1
                 Dim offset As Integer = liOffset(item)
                 ioDbds_Q0193.Offset = offset

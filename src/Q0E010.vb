@@ -98,7 +98,7 @@ Public Class Q0E010
                 ' A different step than before replaces the items of this routing line.
                 If isQ0_PcsNo <> liQ0_PcsNo.ToString Then
                     ioDbds_M009EQ001.RemoveRecords("[U_PcsNo]=""" & liPcsNo.ToString & """")
-                    Mtx_40_LoadFromDBDS(liPcsNo)
+                    Mtx_Q10_LoadFromDBDS(liPcsNo)
                 End If
 
                 ' SelectRecord returns -1 only when no line for this step exists yet, so items are
@@ -142,7 +142,7 @@ Public Class Q0E010
                             liLine += 1
                         Next
                         ' 加载Panel7 Detail Matrix
-                        Mtx_40_LoadFromDBDS(liPcsNo)
+                        Mtx_Q10_LoadFromDBDS(liPcsNo)
                     End If
 
                 End If
@@ -456,7 +456,7 @@ Public Class Q0E010
                 Case 7
                     If ioMtx_10.ActiveRow > 0 Then
                         Int32.TryParse(ioDbds_M0091.GetValue("U_PcsNo"), liPcsNo)
-                        Mtx_40_LoadFromDBDS(liPcsNo)
+                        Mtx_Q10_LoadFromDBDS(liPcsNo)
                     Else
 
                     End If
@@ -470,8 +470,8 @@ Public Class Q0E010
         End Try
     End Sub
 
-    ' Load Mtx_40 Data From DBDataSource
-    Private Sub Mtx_40_LoadFromDBDS(ByVal liPcsNo As Integer)
+    ' Load Mtx_Q10 Data From DBDataSource
+    Private Sub Mtx_Q10_LoadFromDBDS(ByVal liPcsNo As Integer)
         Dim Lines() As Integer
         ioDt_CharDtl.Rows.Clear()
 
