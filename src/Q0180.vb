@@ -287,7 +287,7 @@ Public NotInheritable Class Q0180
 
         If Not String.IsNullOrEmpty(lsItemCode) Then
             ' When an item is passed in, the code field is locked.
-            ioEdit_ItemCode.Item.SetAutoManagedAttribute(boUIExt.BoAutoManagedAttr.ama_Editable, -1, boUIExt.BoModeVisualBehavior.mvb_False)
+            ioEdit_ItemCode.Item.SetAutoManagedAttribute(boUIExt.BoAutoManagedAttr.ama_Editable, boUIExt.BoAutoFormMode.afm_All, boUIExt.BoModeVisualBehavior.mvb_False)
 
             ' Single quotes are doubled so the code stays inside the SQL string literal.
             lo_sql.ExecuteQuery("select 'A' from [@Q0180] t10 where t10.Code='" & Replace(lsItemCode, "'", "''") & "'")
@@ -311,7 +311,7 @@ Public NotInheritable Class Q0180
                 MyForm.BusinessObject.GetByKey(lsItemCode)
             End If
         Else
-            ioEdit_ItemCode.Item.SetAutoManagedAttribute(boUIExt.BoAutoManagedAttr.ama_Editable, -1, boUIExt.BoModeVisualBehavior.mvb_True)
+            ioEdit_ItemCode.Item.SetAutoManagedAttribute(boUIExt.BoAutoManagedAttr.ama_Editable, boUIExt.BoAutoFormMode.afm_All, boUIExt.BoModeVisualBehavior.mvb_True)
         End If
     End Sub
 

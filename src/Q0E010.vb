@@ -516,13 +516,13 @@ Public Class Q0E010
     ' 刷新Panel7状态
     Private Sub RefreshPanel7()
         If MyForm.Mode = BoFormMode.fm_FIND_MODE OrElse MyForm.Mode = BoFormMode.fm_VIEW_MODE Then
-            ioMtx_Q10.Item.SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, -1)
-            GetItem("Q0PcsCode").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, -1)
-            GetItem("Q0IsueTsk").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, -1)
+            ioMtx_Q10.Item.SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_All)
+            GetItem("Q0PcsCode").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_All)
+            GetItem("Q0IsueTsk").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_All)
         Else
-            ioMtx_Q10.Item.SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, -1, BoModeVisualBehavior.mvb_True)
-            GetItem("Q0PcsCode").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, -1, BoModeVisualBehavior.mvb_True)
-            GetItem("Q0IsueTsk").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, -1, BoModeVisualBehavior.mvb_True)
+            ioMtx_Q10.Item.SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_All, BoModeVisualBehavior.mvb_True)
+            GetItem("Q0PcsCode").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_All, BoModeVisualBehavior.mvb_True)
+            GetItem("Q0IsueTsk").SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_All, BoModeVisualBehavior.mvb_True)
             SetMtx_Q10Status()
         End If
     End Sub
