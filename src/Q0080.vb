@@ -55,8 +55,7 @@ Public Class Q0080
                     If Not String.IsNullOrEmpty(lsQcPlan) Then
                         ' The key is "plan-version". For example, plan "P01" and version "2" give
                         ' "P01-2". With no plan, the button value is left unchanged.
-                        Dim lsItemKey As String = String.Concat(lsQcPlan, "-", lsQcVer)
-                        loLnkBtn.ItemValue = lsItemKey
+                        loLnkBtn.ItemValue = String.Concat(lsQcPlan, "-", lsQcVer)
                     End If
                 End If
             End If
@@ -242,8 +241,7 @@ Public Class Q0080
                 If iodbds_Q0081.GetValue("U_ChkAll", liRow) = "Y" Then
                     Dim liPcsNo As Integer
                     Integer.TryParse(iodbds_Q0081.GetValue("U_PcsNo", liRow), liPcsNo)
-                    Dim lsWhere As String = "[U_PcsNo]=" & liPcsNo.ToString()
-                    iodbds_Q0082.RemoveRecords(lsWhere)
+                    iodbds_Q0082.RemoveRecords("[U_PcsNo]=" & liPcsNo.ToString())
 
                     Dim lsPcsCode As String = iodbds_Q0081.GetValue("U_PcsCode", liRow)
                     If Not String.IsNullOrEmpty(lsPcsCode) Then
@@ -391,7 +389,7 @@ Public Class Q0080
             Dim lsSampling As String
             ' All affected rows are taken to belong to the same process, the one shown in ioDtDtl.
             ' The Q0081 row is looked up from the first affected row only.
-            Dim liRow As Integer = iodbds_Q0081.SelectRecord("[U_PcsNo]=" & Convert.ToString(ioDtDtl.GetValue("U_PcsNo", pVal.Row - 1)))
+            Dim liRow As Integer = iodbds_Q0081.SelectRecord("[U_PcsNo]=" & ioDtDtl.GetValue("U_PcsNo", pVal.Row - 1))
             ioMtx_30.FlushToDataSource()
             If iodbds_Q0083.Size > 0 AndAlso String.IsNullOrEmpty(iodbds_Q0083.GetValue("U_Level", iodbds_Q0083.Size - 1)) Then
                 iodbds_Q0083.RemoveRecord(iodbds_Q0083.Size - 1)
@@ -400,7 +398,7 @@ Public Class Q0080
                 lsSampling = ioDtDtl.GetValue("U_Sampling", liRow2)
                 ' Any existing level 3 row for this process and characteristic is replaced, so
                 ' choosing a plan again does not duplicate it.
-                iodbds_Q0083.RemoveRecords("[U_Level]=3 and [U_PcsNo]=" & Convert.ToString(ioDtDtl.GetValue("U_PcsNo", liRow2)) & " and [U_CharCode]=" & """" + ioDtDtl.GetValue("U_CharCode", liRow2) + """")
+                iodbds_Q0083.RemoveRecords("[U_Level]=3 and [U_PcsNo]=" & ioDtDtl.GetValue("U_PcsNo", liRow2) & " and [U_CharCode]=" & """" + ioDtDtl.GetValue("U_CharCode", liRow2) + """")
                 If lsSampling = "Y" Then
                     iodbds_Q0083.InsertRecord(iodbds_Q0083.Size, True)
                     iodbds_Q0083.SetValue("LineId", Convert.ToString(GetMaxId(iodbds_Q0083, "LineId") + 1))
@@ -907,7 +905,7 @@ Public Class Q0080
         AttachmentCreateParams.FormType = "B1250"
         AttachmentCreateParams.Modal = True
         AttachmentCreateParams.Params.Add("DocEntry", liAtchEntry, BoParamPermission.pp_Controllable)
-        Dim ioOpenForm As Form = MyApplication.Forms.AddEx(AttachmentCreateParams)
+        MyApplication.Forms.AddEx(AttachmentCreateParams)
     End Sub
 #End Region
 

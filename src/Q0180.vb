@@ -246,7 +246,7 @@ Public NotInheritable Class Q0180
                 End If
                 If liPeriod2 = liPeriod AndAlso lsUnit2 = lsUnit AndAlso lsQcPlan2 = lsQcPlan Then
                     BubbleEvent = False
-                    SetStatusBarMessage("Q0180", "当前行与行：" & ioDt_PeriodPlan.GetValue("LineId", i).ToString & "数据重复！", Nothing, 5, boUIExt.BoStatusBarMessageType.smt_Error)
+                    SetStatusBarMessage("Q0180", "当前行与行：" & ioDt_PeriodPlan.GetValue("LineId", i) & "数据重复！", Nothing, 5, boUIExt.BoStatusBarMessageType.smt_Error)
                     Exit For
                 End If
             Next

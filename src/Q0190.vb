@@ -122,7 +122,6 @@ Public Class Q0190 : Inherits FormExt
         If BeforeAction Then
             ioMtx_10.FlushToDataSource()
             ioDbds_Q0191.Offset = StartRow - 1
-            Dim lsNewVal = ioDbds_Q0191.GetValue("U_Code")
 
             ioDbds_Q0191.RemoveRecord(StartRow - 1)
             For i = 0 To ioDbds_Q0191.Size - 1
@@ -215,7 +214,7 @@ Public Class Q0190 : Inherits FormExt
         If li_Row <= 0 OrElse li_Row > ioMtx_20.VisualRowCount Then Exit Sub
         ioDt_Result.Rows.Offset = StartRow - 1
         ioMtx_30.GetLineData(StartRow)
-        ioDt_Result.SetValue("LineId", Convert.ToString((Methods.GetMaxId(ioDt_Result, "LineId") + 1)))
+        ioDt_Result.SetValue("LineId", Convert.ToString(Methods.GetMaxId(ioDt_Result, "LineId") + 1))
         ioMtx_30.SetLineData(StartRow)
 
     End Sub
@@ -332,8 +331,7 @@ Public Class Q0190 : Inherits FormExt
 
             liOffset = ioDbds_Q0193.SelectRecords("[U_BsLine]=" & liLineId.ToString())
             For item As Integer = 0 To liOffset.Length - 1
-                Dim offset As Integer = liOffset(item)
-                ioDbds_Q0193.Offset = offset
+                ioDbds_Q0193.Offset = liOffset(item)
                 ioDt_Result.Rows.Add(1)
                 ioDt_Result.Rows.Offset = ioDt_Result.Rows.Count - 1
                 ioDt_Result.SetValue("LineId", ioDt_Result.Rows.Count.ToString)

@@ -133,11 +133,11 @@ Public Class Q0E010
                             ' with stored LineIds 1, 2 and 5, three copied items get 6, 7 and 8.
                             ioDbds_M009EQ001.SetValue("LineId", liLine.ToString)
                             ioDbds_M009EQ001.SetValue("U_PcsNo", liPcsNo.ToString)
-                            ioDbds_M009EQ001.SetValue("U_CharCode", CStr(iodt_Temp.GetValue("U_CharCode", i)))
-                            ioDbds_M009EQ001.SetValue("U_CharName", CStr(iodt_Temp.GetValue("U_CharName", i)))
-                            ioDbds_M009EQ001.SetValue("U_Judge", CStr(iodt_Temp.GetValue("U_Judge", i)))
-                            ioDbds_M009EQ001.SetValue("U_LowLimit", CStr(iodt_Temp.GetValue("U_LowLimit", i)))
-                            ioDbds_M009EQ001.SetValue("U_UpLimit", CStr(iodt_Temp.GetValue("U_UpLimit", i)))
+                            ioDbds_M009EQ001.SetValue("U_CharCode", iodt_Temp.GetValue("U_CharCode", i))
+                            ioDbds_M009EQ001.SetValue("U_CharName", iodt_Temp.GetValue("U_CharName", i))
+                            ioDbds_M009EQ001.SetValue("U_Judge", iodt_Temp.GetValue("U_Judge", i))
+                            ioDbds_M009EQ001.SetValue("U_LowLimit", iodt_Temp.GetValue("U_LowLimit", i))
+                            ioDbds_M009EQ001.SetValue("U_UpLimit", iodt_Temp.GetValue("U_UpLimit", i))
 
                             liLine += 1
                         Next
@@ -208,8 +208,7 @@ Public Class Q0E010
             ' -1 have no stored record to remove.
             Int32.TryParse(ioMtx_Q10.GetValue("DbLineId", StartRow), liLine)
             If liLine > -1 Then
-                Dim lsConstraint As String = "[LineId]=" & liLine.ToString()
-                ioDbds_M009EQ001.RemoveRecords(lsConstraint)
+                ioDbds_M009EQ001.RemoveRecords("[LineId]=" & liLine.ToString())
             End If
         End If
     End Sub
@@ -317,7 +316,7 @@ Public Class Q0E010
 
         If Not iodt_Temp.IsEmpty Then
             For i As Integer = 0 To iodt_Temp.Rows.Count - 1
-                iocmbVvs.Add(CStr(iodt_Temp.GetValue("Code", i)), CStr(iodt_Temp.GetValue("Name", i)))
+                iocmbVvs.Add(iodt_Temp.GetValue("Code", i), iodt_Temp.GetValue("Name", i))
             Next
         End If
 
@@ -408,14 +407,12 @@ Public Class Q0E010
     Private Function GetMtx_Q10NewLineId() As Integer
         ' 返回矩阵行号ID最大值
         Dim liMaxID As Integer = 0
-        Dim liNo As Integer
         Dim liTmp As Integer
 
         ' Flush first so rows typed into the grid but not yet in the buffer are counted; with
         ' LineIds 1, 2 and 3 the result is 4, and an empty grid gives 1.
         ioMtx_Q10.FlushToDataSource()
-        liNo = ioDt_CharDtl.Rows.Count - 1
-        For i = 0 To liNo
+        For i = 0 To ioDt_CharDtl.Rows.Count - 1
             Int32.TryParse(ioDt_CharDtl.GetValue("LineId", i), liTmp)
             If liTmp > liMaxID Then
                 liMaxID = liTmp
@@ -427,12 +424,10 @@ Public Class Q0E010
     Private Function GetM009EQ001NewLineId() As Integer
         ' 返回矩阵行号ID最大值
         Dim liMaxID As Integer = 0
-        Dim liNo As Integer
         Dim liTmp As Integer
         ' The blank placeholder record has no LineId; TryParse sets liTmp to 0 for it, so it never
         ' raises the maximum.
-        liNo = ioDbds_M009EQ001.Size - 1
-        For i = 0 To liNo
+        For i = 0 To ioDbds_M009EQ001.Size - 1
             Int32.TryParse(ioDbds_M009EQ001.GetValue("LineId", i), liTmp)
             If liTmp > liMaxID Then
                 liMaxID = liTmp
