@@ -417,7 +417,7 @@ Public Class Q0080
                     iodbds_Q0083.SetValue("U_Dstructive", pVal.SelectedObjects.GetValue("U_Dstructive", liRow2 - pVal.Row + 1))
                 End If
             Next
-#Region "Load Matrix 30 1124"
+#Region "Load Matrix 30"
             Try
                 MyForm.Freeze(True)
                 ioMtx_30.LoadFromDataSource()

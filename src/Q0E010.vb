@@ -300,7 +300,7 @@ Public Class Q0E010
 
 #End Region
 
-#Region "LoadVvs - Ok"
+#Region "LoadVvs"
     ' 加载ValidValues
     Private Sub LoadVvs()
         Dim iodt_Temp As DataTable = GetDataTable("Q0_Sql")
@@ -323,7 +323,7 @@ Public Class Q0E010
     End Sub
 #End Region
 
-#Region "添加Choose From List - Ok"
+#Region "添加Choose From List"
     Private Sub AddChooseFromList()
         Dim ioCFL As ChooseFromList
         Dim ioCFLcp As ChooseFromListCreationParams
@@ -380,7 +380,7 @@ Public Class Q0E010
     End Sub
 #End Region
 
-#Region "设置LinkedButton的LinkedObject字段 - Ok"
+#Region "设置LinkedButton的LinkedObject字段"
     ' 设置LinkedButton
     Private Sub SetLinkedButton()
         ioLb_LbQcPlan.Code = "Q0080"
@@ -402,7 +402,7 @@ Public Class Q0E010
     End Sub
 #End Region
 
-#Region "用以添加矩阵行时，确定行ID号 - Ok"
+#Region "用以添加矩阵行时，确定行ID号"
     ' Mtx_Q10_GetNewLineId
     Private Function GetMtx_Q10NewLineId() As Integer
         ' 返回矩阵行号ID最大值
@@ -438,7 +438,7 @@ Public Class Q0E010
     End Function
 #End Region
 
-#Region "LoadQcBatchDetail - Ok"
+#Region "LoadQcCharDetail"
     ' Load Panel7 Detail by QcCharDtl
     Private Sub LoadQcCharDetail()
         Dim liPcsNo As Integer
